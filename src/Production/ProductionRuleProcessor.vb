@@ -39,7 +39,7 @@ Namespace Production
             objDatabase.Add("@UserName", UserName)
             objDatabase.Add("@XML", tobjDataSet.GetXml)
             objDatabase.Add("@Script", tobjDataSet.Tables(0).Rows(0).Item("Script"))
-            Return objDatabase.Execute()
+            Return CInt(objDatabase.Execute(Database.ResultType.Scalar, , True))
         End Function
         ''' <summary>
         ''' The argument is typed Object and bound late. A value without GetXml, or without a first
@@ -52,7 +52,7 @@ Namespace Production
             objDatabase.Add("@UserName", UserName)
             objDatabase.Add("@XML", tobjDataSet.GetXml)
             objDatabase.Add("@Script", tobjDataSet.Tables(0).Rows(0).Item("Script"))
-            objDatabase.Execute()
+            objDatabase.Execute(Database.ResultType.Scalar, , True)
         End Sub
 
 #End Region

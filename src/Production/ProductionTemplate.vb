@@ -81,7 +81,7 @@ Namespace Production
             Dim objDatabase As New Database("p_objVM_productiontemplaterule_updatesortorder", ConnectString, True)
             objDatabase.Add("@username", UserName)
             objDatabase.Add("@xml", RuleData.GetXml())
-            objDatabase.Execute()
+            objDatabase.Execute(Database.ResultType.Scalar, , True)
         End Sub
 
         ''' <summary>

@@ -117,7 +117,7 @@ Public Class PurchaseOrderReceipt
         objDatabase.Add("@xml", pobjDataset.GetXml)
 
         ' All lines in the data set go as XML for their inventory transactions to be reversed.
-        objDatabase.Execute()
+        objDatabase.Execute(Database.ResultType.Scalar, , True)
 
     End Sub
     Public Overrides Function GetUserFieldData(ByVal pIntID As Integer) As System.Data.DataSet

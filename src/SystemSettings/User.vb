@@ -151,7 +151,7 @@ Public Class User
         tobjDatabase.Add("@SystemObjectID", intSystemObject)
         ' An enum value outside these five cases sends no @action parameter.
         Select Case pAction
-            Case enuPermissionType.ADMIN
+            Case enuPermissionType.Administrator
                 tobjDatabase.Add("@action", "ADMIN")
             Case enuPermissionType.DELETE
                 tobjDatabase.Add("@action", "DELETE")
