@@ -1,0 +1,83 @@
+Imports DatabaseStandIn
+Imports VelveTra.Support
+Imports Xunit
+
+' The database stand-in is shared by every test; tests run one at a time so each starts from an empty store.
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
+
+''' <summary>Base of the tests that run jobs through the database stand-in, as a calling program does:
+''' a user name and the stand-in's URL as connect string.</summary>
+Public MustInherit Class StandInTest
+    Protected Const User As String = "admin"
+    Private Shared ReadOnly mServer As New Lazy(Of Server)(AddressOf StartServer)
+
+    Private Shared Function StartServer() As Server
+        Dim standIn As New Server(0, False, IO.Path.Combine(IO.Path.GetTempPath(), "velvetra-tests-" & Guid.NewGuid().ToString("N")))
+        standIn.Start()
+        Return standIn
+    End Function
+
+    Protected Sub New()
+        StandIn.Store.Reset()
+        StandIn.UseCompression = False
+        Database.UseWebServiceCompression = Nothing
+    End Sub
+
+    Protected ReadOnly Property StandIn() As Server
+        Get
+            Return mServer.Value
+        End Get
+    End Property
+
+    Protected ReadOnly Property Url() As String
+        Get
+            Return StandIn.Url
+        End Get
+    End Property
+
+    ''' <summary>A table from comma-separated column names and its values row by row; the first row's values type the columns.</summary>
+    Protected Shared Function T(ByVal name As String, ByVal columns As String, ByVal ParamArray values() As Object) As DataTable
+        Dim table As New DataTable(name)
+        Dim names() As String = columns.Split(","c)
+        For i As Integer = 0 To names.Length - 1
+            Dim type As Type = GetType(String)
+            If i < values.Length AndAlso values(i) IsNot Nothing AndAlso Not IsDBNull(values(i)) Then type = values(i).GetType()
+            table.Columns.Add(names(i).Trim(), type)
+        Next
+        For start As Integer = 0 To values.Length - 1 Step names.Length
+            table.Rows.Add(values.Skip(start).Take(names.Length).ToArray())
+        Next
+        Return table
+    End Function
+
+    ''' <summary>Stores the result sets a procedure answers with.</summary>
+    Protected Sub Given(ByVal procedure As String, ByVal ParamArray tables() As DataTable)
+        Dim data As New DataSet
+        For Each table As DataTable In tables
+            data.Tables.Add(table)
+        Next
+        StandIn.Store.Load(procedure, data)
+    End Sub
+
+    ''' <summary>A record's data set, as a caller fills one for Insert or Update.</summary>
+    Protected Shared Function Data(ByVal ParamArray tables() As DataTable) As DataSet
+        Dim result As New DataSet
+        For Each table As DataTable In tables
+            result.Tables.Add(table)
+        Next
+        Return result
+    End Function
+
+    Protected Function CallsTo(ByVal procedure As String) As List(Of ProcedureCall)
+        Dim name As String = ProcedureStore.NormalName(procedure)
+        Return StandIn.Store.Calls.Where(Function(c) c.Procedure = name).ToList()
+    End Function
+
+    ''' <summary>The last call of a procedure; fails when it was never called.</summary>
+    Protected Function LastCall(ByVal procedure As String) As ProcedureCall
+        Dim calls As List(Of ProcedureCall) = CallsTo(procedure)
+        Assert.True(calls.Count > 0, procedure & " was not called")
+        Return calls.Last()
+    End Function
+
+End Class
