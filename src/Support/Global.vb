@@ -9,10 +9,11 @@ Imports VelveTra.Support
 Namespace Support
 Public Class [Global]
     ''' <summary>
-    ''' Both arguments are accepted and ignored, so calling this never records anything.
+    ''' Writes the message, under its source, to the trace listeners that the calling program
+    ''' configures.
     ''' </summary>
     Public Shared Sub Log(ByVal astrMessage As String, ByVal astrSource As String)
-
+        System.Diagnostics.Trace.WriteLine(astrMessage, astrSource)
     End Sub
 End Class
 End Namespace
