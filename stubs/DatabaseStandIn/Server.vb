@@ -13,7 +13,8 @@ Public Class Server
     Private Const RemoteNs As String = "http://tempuri@lorvivia.co.uk/"
     Private Const FeedbackNs As String = "http://lorvivia.co.uk/strumis/customerfeedback"
     Private ReadOnly mListener As New HttpListener
-    Private ReadOnly mFeedbackFolder As String
+    ''' <summary>Where each feedback is kept: a folder feedbackN with feedback.xml and the attachment.</summary>
+    Public ReadOnly FeedbackFolder As String
     Private mFeedbackCount As Integer
 
     Public ReadOnly Store As New ProcedureStore
@@ -31,7 +32,7 @@ Public Class Server
         End If
         Me.Port = port
         UseCompression = compression
-        mFeedbackFolder = feedbackFolder
+        Me.FeedbackFolder = feedbackFolder
         mListener.Prefixes.Add("http://127.0.0.1:" & port & "/")
         mListener.Prefixes.Add("http://localhost:" & port & "/")
     End Sub
@@ -187,7 +188,7 @@ Public Class Server
                 Return Response("TestConnection", FeedbackNs, "<TestConnectionResult>true</TestConnectionResult>")
             Case "SendFeedback"
                 Dim number As Integer = Threading.Interlocked.Increment(mFeedbackCount)
-                Dim entry As String = Path.Combine(mFeedbackFolder, "feedback" & number)
+                Dim entry As String = Path.Combine(FeedbackFolder, "feedback" & number)
                 Directory.CreateDirectory(entry)
                 Dim fields As New XmlDocument
                 fields.AppendChild(fields.CreateElement("Feedback"))
