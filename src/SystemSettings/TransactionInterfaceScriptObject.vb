@@ -96,6 +96,7 @@ Public Class TransactionInterfaceScriptObject
         ' The UserName property holds the file user name. The database user stays in m_UserName.
         UserName = pFileUserName
         Password = pPassword
+        m_Progress = pProgress
         m_objBusinessObject = New TransactionInterface(m_UserName, m_ConnectString)
 
     End Sub
