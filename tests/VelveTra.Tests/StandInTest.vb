@@ -50,6 +50,16 @@ Public MustInherit Class StandInTest
         Return table
     End Function
 
+    ''' <summary>Result sets as a procedure returns them unnamed: Table, Table1, ... each holding its Position.</summary>
+    Protected Shared Function Numbered(ByVal count As Integer) As DataTable()
+        Return Enumerable.Range(0, count).Select(Function(i) T("Table" & If(i = 0, "", i.ToString()), "Position", i)).ToArray()
+    End Function
+
+    ''' <summary>The names of a data set's tables, in order.</summary>
+    Protected Shared Function Names(ByVal data As DataSet) As String()
+        Return data.Tables.Cast(Of DataTable)().Select(Function(t) t.TableName).ToArray()
+    End Function
+
     ''' <summary>Stores the result sets a procedure answers with.</summary>
     Protected Sub Given(ByVal procedure As String, ByVal ParamArray tables() As DataTable)
         Dim data As New DataSet
