@@ -33,7 +33,7 @@ Public Class EstimateItemListing
         ' GetExtras, GetItemFittings and GetItemListingByID_Lite return Nothing when this name is
         ' empty. It must stay set even though they run other procedures.
         Me.StoredProcGetByID = "p_obj_estimate_itemlisting_getbyid"
-        Me.StoredProcDeleteByID = "p_obj_estimate_itemlistingn_deletebyid"
+        Me.StoredProcDeleteByID = "p_obj_estimate_itemlisting_deletebyid"
     End Sub
 
     ''' <summary>
