@@ -1,7 +1,7 @@
 ' Stand-in for the product database: answers each stored-procedure call of the library from an
-' in-memory store. Records of <prefix>_<object>_<verb> procedures are kept per object; every other
-' procedure answers from the result sets stored under its own name. There is no dongle and no
-' licence here, and nothing can give them data.
+' in-memory store. Records of <prefix>_<object>_<verb> procedures are kept per object (an
+' essentials_ prefix names the same object); every other procedure answers from the result sets
+' stored under its own name. There is no dongle and no licence here, and nothing can give them data.
 Imports System.Globalization
 Imports System.IO
 Imports System.Text.RegularExpressions
@@ -37,7 +37,7 @@ Public Class ProcedureException
 End Class
 
 Public Class ProcedureStore
-    Private Shared ReadOnly RecordProcedure As New Regex("^p_[a-z0-9]+_(.+)_(insert|update|delete|deletebyid|getbyid|search|import|export)$")
+    Private Shared ReadOnly RecordProcedure As New Regex("^p_[a-z0-9]+_(?:essentials_)?(.+)_(insert|update|delete|deletebyid|getbyid|search|import|export)$")
     Private ReadOnly mSync As New Object
     Private ReadOnly mResultSets As New Dictionary(Of String, DataSet)(StringComparer.OrdinalIgnoreCase)
     Private ReadOnly mRecords As New Dictionary(Of String, SortedDictionary(Of Integer, DataSet))

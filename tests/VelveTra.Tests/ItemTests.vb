@@ -142,9 +142,9 @@ Public Class ItemTests
 
         Dim unit As New Essentials.Item.ItemPriceUnit(User, Url)
         Dim unitID As Integer = unit.Insert(Data(T("ItemPriceUnit", "Name", "Tonne")))
-        Assert.Single(StandIn.Store.Records("essentials_itempriceunit"))
+        Assert.Single(StandIn.Store.Records("itempriceunit"))
         unit.Update(Data(T("ItemPriceUnit", "ItemPriceUnitID,Name", unitID, "Tonnes")))
-        Assert.Equal("Tonnes", StandIn.Store.Records("essentials_itempriceunit")(unitID).Tables(0).Rows(0)("Name"))
+        Assert.Equal("Tonnes", StandIn.Store.Records("itempriceunit")(unitID).Tables(0).Rows(0)("Name"))
         Given("p_obj_itempriceunit_search", T("Table", "Name", "Tonne"))
         Assert.Equal("ItemPriceUnit", unit.Search(New Object() {DBNull.Value, DBNull.Value, DBNull.Value}).Tables(0).TableName)
         unit.Delete(unitID)
