@@ -26,7 +26,7 @@ Public Class Role
         TableAlias5 = TABLE_ALIAS_5
 
         ' -- Search Alias 
-        TableAliasSearch = "Language"
+        TableAliasSearch = "Role"
 
         ' -- Stored Procedures
         StoredProcInsert = "p_obj_role_insert"
