@@ -32,6 +32,22 @@ Public Class DatabaseTests
         Assert.Equal("Stock too low", ex.Message)
     End Sub
 
+    ''' <summary>A SqlException as SQL Server raises it, with one error of the given message.</summary>
+    Private Shared Function SqlError(ByVal message As String) As SqlClient.SqlException
+        Dim flags As Reflection.BindingFlags = Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance
+        Dim sqlErr As Object = GetType(SqlClient.SqlError).GetConstructors(flags).First(Function(c) c.GetParameters().Length = 8).Invoke(New Object() {50000, CByte(1), CByte(16), "db", message, "p_stock_take", 1, Nothing})
+        Dim errors As Object = Activator.CreateInstance(GetType(SqlClient.SqlErrorCollection), True)
+        GetType(SqlClient.SqlErrorCollection).GetMethod("Add", flags).Invoke(errors, New Object() {sqlErr})
+        Return CType(GetType(SqlClient.SqlException).GetMethod("CreateException", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static, Nothing,
+                     New Type() {GetType(SqlClient.SqlErrorCollection), GetType(String)}, Nothing).Invoke(Nothing, New Object() {errors, "11.0"}), SqlClient.SqlException)
+    End Function
+
+    <Fact>
+    Public Sub BASE01_SqlErrorKeepsTheCodeAtTheEndOfItsMessage()
+        Assert.Equal(50012, New SQLExceptionWithErrorCode("Stock too low", SqlError("Stock too low ~[50012]")).SQLErrorCode)
+        Assert.Equal(0, New SQLExceptionWithErrorCode("Stock too low", SqlError("Stock too low [50012]")).SQLErrorCode)
+    End Sub
+
     <Theory>
     <InlineData(False)>
     <InlineData(True)>
