@@ -97,28 +97,10 @@ Public Class BaseTests
         Assert.Equal("Hall A", used.Tables(0).Rows.Cast(Of DataRow)().Single()("Name"))
     End Sub
 
-    ''' <summary>A definition row of the 40 user-field slots with String2 and Float1 active.</summary>
-    Private Shared Function UserFieldRow(ByVal withValues As Boolean) As DataTable
-        Dim table As New DataTable("UserField")
-        Dim row As New List(Of Object)
-        For Each slot As String In {"String", "Float", "DateTime", "Bool"}
-            Dim count As Integer = If(slot = "String", 22, If(slot = "Float", 8, If(slot = "DateTime", 6, 4)))
-            For i As Integer = 1 To count
-                Dim active As Boolean = (slot & i = "String2" OrElse slot & i = "Float1")
-                table.Columns.Add(slot & i & "Label") : row.Add(If(active, slot & i & " label", ""))
-                table.Columns.Add(slot & i & "Active", GetType(Boolean)) : row.Add(active)
-                table.Columns.Add(slot & i & "Mandatory", GetType(Boolean)) : row.Add(slot = "Float")
-                If withValues Then table.Columns.Add(slot & i) : row.Add(If(active, If(slot = "Float", "1.5", "v-" & slot & i), CObj(DBNull.Value)))
-            Next
-        Next
-        table.Rows.Add(row.ToArray())
-        Return table
-    End Function
-
     <Fact>
     Public Sub BASE12_UserFieldDefinitionsAndValues()
         Dim grade As New Grade(User, Url)
-        Given("p_obj_userfield_get", UserFieldRow(False))
+        Given("p_obj_userfield_get", UserFieldRow(False, "String2", "Float1"))
         Dim fields As DataSet = grade.GetUserFields()
         Assert.Equal(40, fields.Tables(0).Rows.Count)
         Dim float1 As DataRow = fields.Tables(0).Select("ColumnName = 'Float1'")(0)
@@ -126,7 +108,7 @@ Public Class BaseTests
         grade.UpdateUserFields(fields)
         Assert.Contains("<String2Label>String2 label</String2Label>", LastCall("p_obj_userfield_update")("XML"))
 
-        Given("p_obj_userfield_data_get", UserFieldRow(True))
+        Given("p_obj_userfield_data_get", UserFieldRow(True, "String2", "Float1"))
         Dim values As DataSet = grade.GetUserFieldData(9)
         Assert.Equal({"String2", "Float1"}, values.Tables(0).Rows.Cast(Of DataRow)().Select(Function(r) r("ColumnName").ToString()).ToArray())
         Assert.Equal("v-String2", values.Tables(0).Rows(0)("Value"))
@@ -137,7 +119,7 @@ Public Class BaseTests
         Assert.Contains("<String2>v-String2</String2>", saved("XML"))
         Assert.Contains("<Float1>12.5</Float1>", saved("XML"))
 
-        Given("p_obj_userfield_data_get_batchupdate", UserFieldRow(True))
+        Given("p_obj_userfield_data_get_batchupdate", UserFieldRow(True, "String2", "Float1"))
         Dim batch As DataSet = grade.GetUserFieldBatchData()
         Assert.Equal(2, batch.Tables(0).Rows.Count)
         Assert.Equal("0", LastCall("p_obj_userfield_data_get_batchupdate")("ID"))

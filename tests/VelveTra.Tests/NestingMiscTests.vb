@@ -97,21 +97,6 @@ Public Class NestingMiscTests
         Assert.Equal(32, edi.PurchaseOrderInsert(5, 1))
     End Sub
 
-    ''' <summary>A user-field definition row with String1 and Bool2 active, the rest inactive.</summary>
-    Private Shared Function FieldDefinition() As DataTable
-        Dim table As New DataTable("UserField")
-        Dim row As New List(Of Object)
-        For Each slot As String In {"String", "Float", "DateTime", "Bool"}
-            For i As Integer = 1 To If(slot = "String", 22, If(slot = "Float", 8, If(slot = "DateTime", 6, 4)))
-                table.Columns.Add(slot & i & "Label") : row.Add(slot & i)
-                table.Columns.Add(slot & i & "Active", GetType(Boolean)) : row.Add(slot & i = "String1" OrElse slot & i = "Bool2")
-                table.Columns.Add(slot & i & "Mandatory", GetType(Boolean)) : row.Add(False)
-            Next
-        Next
-        table.Rows.Add(row.ToArray())
-        Return table
-    End Function
-
     <Fact>
     Public Sub NEST05_CadInterfacesWithScriptAndCustomFields()
         Dim cad As New CadInterface(User, Url)
@@ -136,7 +121,7 @@ Public Class NestingMiscTests
 
     <Fact>
     Public Sub NEST06_UserFieldsOfASystemObjectForCadMapping()
-        Given("p_obj_userfield_get", FieldDefinition())
+        Given("p_obj_userfield_get", UserFieldRow(False, "String1", "Bool2"))
         Dim fields As DataSet = New CadInterface(User, Url).GetUserFieldData(CInt(SystemObjectEnum.ContractMarkItem))
         Assert.Equal("ContractMarkItem", LastCall("p_obj_userfield_get")("SystemObjectName"))
         Dim rows As DataRow() = fields.Tables("UserFieldInfo").Rows.Cast(Of DataRow)().ToArray()

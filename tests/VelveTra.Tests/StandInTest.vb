@@ -60,6 +60,25 @@ Public MustInherit Class StandInTest
         Return data.Tables.Cast(Of DataTable)().Select(Function(t) t.TableName).ToArray()
     End Function
 
+    ''' <summary>A user-field definition row of the 40 slots (String1-22, Float1-8, DateTime1-6, Bool1-4), the
+    ''' given slots active and the Float slots mandatory; with values, active slots hold one (Floats 1.5).</summary>
+    Protected Shared Function UserFieldRow(ByVal withValues As Boolean, ByVal ParamArray active() As String) As DataTable
+        Dim table As New DataTable("UserField")
+        Dim row As New List(Of Object)
+        For Each slot As String In {"String", "Float", "DateTime", "Bool"}
+            Dim count As Integer = If(slot = "String", 22, If(slot = "Float", 8, If(slot = "DateTime", 6, 4)))
+            For i As Integer = 1 To count
+                Dim isActive As Boolean = active.Contains(slot & i)
+                table.Columns.Add(slot & i & "Label") : row.Add(If(isActive, slot & i & " label", ""))
+                table.Columns.Add(slot & i & "Active", GetType(Boolean)) : row.Add(isActive)
+                table.Columns.Add(slot & i & "Mandatory", GetType(Boolean)) : row.Add(slot = "Float")
+                If withValues Then table.Columns.Add(slot & i) : row.Add(If(isActive, If(slot = "Float", "1.5", "v-" & slot & i), CObj(DBNull.Value)))
+            Next
+        Next
+        table.Rows.Add(row.ToArray())
+        Return table
+    End Function
+
     ''' <summary>Stores the result sets a procedure answers with.</summary>
     Protected Sub Given(ByVal procedure As String, ByVal ParamArray tables() As DataTable)
         Dim data As New DataSet
