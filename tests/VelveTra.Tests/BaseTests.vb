@@ -57,7 +57,7 @@ Public Class BaseTests
         AddHandler grade.ImportXMLEventDuplicateNotification, Sub(n) duplicates.Add(n)
 
         Dim log As String = Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData), "Lorvivia-CDBDF0B5-120E-4D59-9EFD-C681F469ABD3", "DataportLog", "Import_Grade_Duplicates.xml")
-        IO.File.Delete(log)
+        If IO.File.Exists(log) Then IO.File.Delete(log)
 
         Assert.False(grade.Import(file))
 
