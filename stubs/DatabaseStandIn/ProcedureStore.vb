@@ -277,8 +277,8 @@ Public Class ProcedureStore
                 Return New DataSet
             Case "getbyid"
                 If Not hasId Then Return Nothing
-                If records.ContainsKey(id) Then Return records(id).Copy()
-                If records.Count > 0 Then Return records.Values.First().Clone()
+                If records.ContainsKey(id) Then Return Unnamed(records(id).Copy())
+                If records.Count > 0 Then Return Unnamed(records.Values.First().Clone())
                 Return New DataSet
             Case "search"
                 Return Search(records, theCall)
@@ -298,6 +298,17 @@ Public Class ProcedureStore
         End Select
     End Function
 
+    ''' <summary>Result sets come back unnamed, as from SQL Server: Table, Table1, ...</summary>
+    Private Shared Function Unnamed(ByVal data As DataSet) As DataSet
+        For Each table As DataTable In data.Tables
+            table.TableName = "~" & table.TableName
+        Next
+        For i As Integer = 0 To data.Tables.Count - 1
+            data.Tables(i).TableName = "Table" & If(i = 0, "", i.ToString())
+        Next
+        Return data
+    End Function
+
     ''' <summary>The first-table rows of the records, narrowed by @id, @name (* a wildcard) and @rows.</summary>
     Private Function Search(ByVal records As SortedDictionary(Of Integer, DataSet), ByVal theCall As ProcedureCall) As DataSet
         Dim answer As New DataSet
@@ -310,7 +321,7 @@ Public Class ProcedureStore
         For Each pair As KeyValuePair(Of Integer, DataSet) In records
             If pair.Value.Tables.Count = 0 Then Continue For
             Dim first As DataTable = pair.Value.Tables(0)
-            If found Is Nothing Then found = New DataTable(first.TableName)
+            If found Is Nothing Then found = New DataTable("Table")
             If theCall("id") IsNot Nothing AndAlso theCall("id") <> pair.Key.ToString() Then Continue For
             For Each row As DataRow In first.Rows
                 If namePattern IsNot Nothing Then
