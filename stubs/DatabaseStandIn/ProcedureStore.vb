@@ -323,14 +323,13 @@ Public Class ProcedureStore
             Dim first As DataTable = pair.Value.Tables(0)
             If found Is Nothing Then found = New DataTable("Table")
             If theCall("id") IsNot Nothing AndAlso theCall("id") <> pair.Key.ToString() Then Continue For
+            Dim nameColumn As DataColumn = first.Columns.Cast(Of DataColumn)().FirstOrDefault(Function(c) String.Equals(c.ColumnName, "Name", StringComparison.OrdinalIgnoreCase))
+            If nameColumn Is Nothing Then nameColumn = first.Columns.Cast(Of DataColumn)().FirstOrDefault(Function(c) c.ColumnName.EndsWith("Name", StringComparison.OrdinalIgnoreCase))
+            Dim merged As Boolean = False
             For Each row As DataRow In first.Rows
-                If namePattern IsNot Nothing Then
-                    Dim nameColumn As DataColumn = first.Columns.Cast(Of DataColumn)().FirstOrDefault(Function(c) String.Equals(c.ColumnName, "Name", StringComparison.OrdinalIgnoreCase))
-                    If nameColumn Is Nothing Then nameColumn = first.Columns.Cast(Of DataColumn)().FirstOrDefault(Function(c) c.ColumnName.EndsWith("Name", StringComparison.OrdinalIgnoreCase))
-                    If nameColumn Is Nothing OrElse Not namePattern.IsMatch(row(nameColumn).ToString()) Then Continue For
-                End If
+                If namePattern IsNot Nothing AndAlso (nameColumn Is Nothing OrElse Not namePattern.IsMatch(row(nameColumn).ToString())) Then Continue For
                 If rows > 0 AndAlso found.Rows.Count >= rows Then Exit For
-                found.Merge(first.Clone(), False, MissingSchemaAction.Add)
+                If Not merged Then found.Merge(first.Clone(), False, MissingSchemaAction.Add) : merged = True
                 found.ImportRow(row)
             Next
         Next
