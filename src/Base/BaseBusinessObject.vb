@@ -451,6 +451,7 @@ Namespace Base
                     End If
                     lDataSet = Nothing
                 End While
+                lblnReturnValue = (IErrorRecords = 0)
 
 
             Catch ex As Exception

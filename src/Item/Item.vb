@@ -406,7 +406,7 @@ Public Class Item
     ''' </summary>
     Public Function ImportUnitPrices(ByVal pXMLFileName As String, Optional ByVal pBatchSize As Integer = 1) As String
 
-        Dim bResult As Boolean = True
+        Dim bResult As Boolean = False
         Dim strSaveImportSP As String = String.Empty
         Dim strSaveTableAlias1 As String = String.Empty
         Try
@@ -444,7 +444,7 @@ Public Class Item
         Return sXML
     End Function
     Public Function ImportCustomerPrices(ByVal pXMLFileName As String, Optional ByVal pBatchSize As Integer = 1) As String
-        Dim bResult As Boolean = True
+        Dim bResult As Boolean = False
         Dim strSaveImportSP As String = String.Empty
         Dim strSaveTableAlias1 As String = String.Empty
         Try
@@ -494,7 +494,7 @@ Public Class Item
     End Function
     Public Function ImportSupplierLengths(ByVal pXMLFileName As String, Optional ByVal pBatchSize As Integer = 1) As String
 
-        Dim bResult As Boolean = True
+        Dim bResult As Boolean = False
         Dim strSaveImportSP As String = String.Empty
         Dim strSaveTableAlias1 As String = String.Empty
         Try

@@ -212,6 +212,7 @@ Namespace Item
                         objResult = Nothing
                     End If
                 End While
+                intRetVal = (intErrorCount = 0)
             Catch objException As Exception
                 ' An exception stops the remaining batches, and the message is shown in a dialog.
                 MsgBox(objException.Message)
@@ -234,6 +235,7 @@ Namespace Item
                     sw.Close()
                 End If
             End Try
+            Return intRetVal
 
         End Function
 

@@ -82,6 +82,7 @@ Public Class PurchaseOrderReceiptItem
             objDatabase.Add("@username", Me.UserName)
             objDatabase.Add("@id", supplierID)
             objDatabase.Add("@name", Ordername)
+            objDatabase.Add("@rows", rows)
             ' Filters fill the generic @p slots in a fixed order. Changing the order changes which
             ' filter the procedure applies each value to.
             objDatabase.Add("@p1", OrderID)

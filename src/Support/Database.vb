@@ -562,7 +562,6 @@ Namespace Support
 
                             objMISRemoteConnection = New SelvaTo.StruMISRemoteConnection()
                             objMISRemoteConnection.Url = mstrConnectString
-                            CheckForWebServiceCompression(objMISRemoteConnection)
 
                             ' Proxy settings come from [Shared]. Credentials are attached only
                             ' when a proxy user name is set.
@@ -574,6 +573,7 @@ Namespace Support
                                 End If
                                 objMISRemoteConnection.Proxy = theProxy
                             End If
+                            CheckForWebServiceCompression(objMISRemoteConnection)
 
                             ' CheckForWebServiceCompression has just made this non-Nothing, so the
                             ' test reads a real True or False.
@@ -612,7 +612,6 @@ Namespace Support
 
                             objMISRemoteConnection = New SelvaTo.StruMISRemoteConnection()
                             objMISRemoteConnection.Url = mstrConnectString
-                            CheckForWebServiceCompression(objMISRemoteConnection)
 
                             If [Shared].UseProxy Then
                                 Dim theProxy As New WebProxy([Shared].ProxyServer)
@@ -622,6 +621,7 @@ Namespace Support
                                 End If
                                 objMISRemoteConnection.Proxy = theProxy
                             End If
+                            CheckForWebServiceCompression(objMISRemoteConnection)
 
                             ' Same compression choice as the DataSet branch, applied to a scalar
                             ' result.
@@ -673,7 +673,6 @@ Namespace Support
 
                             objMISRemoteConnection = New SelvaTo.StruMISRemoteConnection()
                             objMISRemoteConnection.Url = mstrConnectString
-                            CheckForWebServiceCompression(objMISRemoteConnection)
 
                             If [Shared].UseProxy Then
                                 Dim theProxy As New WebProxy([Shared].ProxyServer)
@@ -683,6 +682,7 @@ Namespace Support
                                 End If
                                 objMISRemoteConnection.Proxy = theProxy
                             End If
+                            CheckForWebServiceCompression(objMISRemoteConnection)
 
                             If UseWebServiceCompression Then
                                 ' The XML reply is compressed as well and is decompressed to a

@@ -120,6 +120,7 @@ Public Class ItemCrossReference
                     ' The index advances whether or not the node passed the section filter.
                     intCurrentNode += 1
                 Loop
+                blnImported = True
             Catch ex As Exception
                 MsgBox(ex.Message)
             Finally
@@ -129,6 +130,7 @@ Public Class ItemCrossReference
             End Try
 
         End If
+        Return blnImported
     End Function
 
 End Class

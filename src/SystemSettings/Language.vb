@@ -78,6 +78,7 @@ Namespace SystemSettings
             objDB.Add("@UserName", UserName)
             objDB.Add("@XML", objXML.InnerXml)
             objDB.Execute(Database.ResultType.Scalar, False, True)
+            blnImported = True
             objXML = Nothing
             objDB = Nothing
 

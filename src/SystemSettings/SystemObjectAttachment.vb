@@ -54,9 +54,9 @@ Public Class SystemObjectAttachment
         tobjDatabase.Add("@FileImage", tobjDataSet.Tables(0).Rows(0).Item("FileImage"))
 
 
-        ' Blanking the image before GetXml keeps the file content out of the XML. This changes the
-        ' caller's DataSet, which is left with an empty FileImage.
-        tobjDataSet.Tables(0).Rows(0).Item("FileImage") = ""
+        ' Clearing the image before GetXml keeps the file content out of the XML. This changes the
+        ' caller's DataSet, which is left with no FileImage.
+        tobjDataSet.Tables(0).Rows(0).Item("FileImage") = DBNull.Value
 
         tobjDatabase.Add("@XML", tobjDataSet.GetXml)
 

@@ -59,12 +59,14 @@ Public Class BaseTests
         Dim log As String = Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData), "Lorvivia-CDBDF0B5-120E-4D59-9EFD-C681F469ABD3", "DataportLog", "Import_Grade_Duplicates.xml")
         If IO.File.Exists(log) Then IO.File.Delete(log)
 
-        Assert.False(grade.Import(file))
+        Assert.True(grade.Import(file))
 
         Assert.Equal(New Integer() {1}, duplicates.ToArray())
         Assert.Equal(2, CallsTo("p_obj_grade_import").Count)
         Assert.Equal("S460", StandIn.Store.Records("grade")(2).Tables(0).Rows(0)("Name"))
         Assert.Contains("<Name>S275</Name>", IO.File.ReadAllText(log))
+        Given("p_obj_grade_import", T("R", "Status,Message", 1, "Unknown grade"))
+        Assert.False(grade.Import(file))
     End Sub
 
     <Fact>

@@ -1,3 +1,5 @@
+Imports System.Net
+Imports System.Net.Sockets
 Imports VelveTra.Support
 Imports Xunit
 
@@ -59,5 +61,50 @@ Public Class DatabaseTests
         Assert.Equal("IPE200", CType(db.Execute(Database.ResultType.DataSet), DataSet).Tables(0).Rows(0)("Name"))
         Assert.Equal(compressed, Database.UseWebServiceCompression.Value)
     End Sub
+
+    <Fact>
+    Public Sub BASE02_ServiceReachedOnlyThroughTheProxy()
+        Given("p_stock_get", T("Stock", "Name", "IPE200"))
+        Dim proxy As TcpListener = StartProxy()
+        [Shared].UseProxy = True
+        [Shared].ProxyServer = "http://127.0.0.1:" & CType(proxy.LocalEndpoint, IPEndPoint).Port
+        Try
+            ' Nothing listens at 0.0.0.0:1: only the proxy reaches the service.
+            Dim db As New Database("p_stock_get", "http://0.0.0.0:1/StruMISRemoteConnection.asmx")
+            Assert.Equal("IPE200", CType(db.Execute(Database.ResultType.DataSet), DataSet).Tables(0).Rows(0)("Name"))
+            Assert.False(Database.UseWebServiceCompression.Value)
+        Finally
+            [Shared].UseProxy = False
+            proxy.Stop()
+        End Try
+    End Sub
+
+    ''' <summary>An HTTP proxy on a free loopback port that hands each request for 0.0.0.0:1 on to the stand-in, one request a connection.</summary>
+    Private Function StartProxy() As TcpListener
+        Dim proxy As New TcpListener(IPAddress.Loopback, 0)
+        proxy.Start()
+        Dim accept As New Threading.Thread(
+            Sub()
+                Do
+                    Dim client As TcpClient = proxy.AcceptTcpClient()
+                    Dim server As New TcpClient("127.0.0.1", StandIn.Port)
+                    Dim head As String = ""
+                    Do Until head.EndsWith(vbCrLf & vbCrLf)
+                        head &= ChrW(client.GetStream().ReadByte())
+                    Loop
+                    Dim request As Byte() = Text.Encoding.ASCII.GetBytes(head.Replace("http://0.0.0.0:1/", "http://127.0.0.1:1/").Replace("Proxy-Connection: keep-alive", "Connection: close"))
+                    server.GetStream().Write(request, 0, request.Length)
+                    Dim body As New Threading.Thread(Sub() client.GetStream().CopyTo(server.GetStream()))
+                    body.IsBackground = True
+                    body.Start()
+                    server.GetStream().CopyTo(client.GetStream())
+                    client.Close()
+                    server.Close()
+                Loop
+            End Sub)
+        accept.IsBackground = True
+        accept.Start()
+        Return proxy
+    End Function
 
 End Class

@@ -173,7 +173,7 @@ Public Class DocumentSupplierTests
         Assert.Empty(StandIn.Store.Calls.Where(Function(c) c.Procedure = "p_obj_purchaseorderitem_receiving_search"))
         Dim found As DataSet = items.SearchReceiptitems(0, 4, "", 9, 0, "", "", #1/1/2026#, #12/31/2026#, "", "", 0, "", 2, #12/15/2026#)
         Assert.Equal({"PurchaseordersItems", "IPE200"}, {found.DataSetName, found.Tables(0).Rows(0)("Item").ToString()})
-        Assert.Equal({"2", "2026"}, {LastCall("p_obj_purchaseorderitem_receiving_search")("p11"), Date.Parse(LastCall("p_obj_purchaseorderitem_receiving_search")("p12")).Year.ToString()})
+        Assert.Equal({"2", "2026", "1000"}, {LastCall("p_obj_purchaseorderitem_receiving_search")("p11"), Date.Parse(LastCall("p_obj_purchaseorderitem_receiving_search")("p12")).Year.ToString(), LastCall("p_obj_purchaseorderitem_receiving_search")("rows")})
         Assert.Equal("PurchaseordersItems", items.SearchReceivabletitems(4, 2).DataSetName)
         Assert.Equal("2", LastCall("p_obj_purchaseorder_getpobysupplier")("FacilityID"))
     End Sub

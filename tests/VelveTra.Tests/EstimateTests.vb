@@ -256,7 +256,7 @@ Public Class EstimateTests
 
         Dim file As String = Path.GetTempFileName()
         IO.File.WriteAllText(file, "<Rates><ItemExtraRates><ItemID>3</ItemID></ItemExtraRates><ItemExtraRates><ItemID>4</ItemID></ItemExtraRates></Rates>")
-        Assert.False(matrix.ImportItemExtraRates(file, 2))
+        Assert.True(matrix.ImportItemExtraRates(file, 2))
         Assert.Single(CallsTo("p_obj_item_extra_rates_import"))
         Assert.Equal(2, StandIn.Store.Records("item_extra_rates").Count)
     End Sub

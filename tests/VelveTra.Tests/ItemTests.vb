@@ -124,9 +124,10 @@ Public Class ItemTests
         Next
         Dim file As String = Path.GetTempFileName()
         IO.File.WriteAllText(file, "<Prices><ItemSupplierUnitPrices><ItemID>3</ItemID></ItemSupplierUnitPrices><ItemCustomerPrices><ItemID>4</ItemID></ItemCustomerPrices><ItemSupplierLengths><ItemID>5</ItemID></ItemSupplierLengths></Prices>")
-        Assert.Equal("False", item.ImportUnitPrices(file))
+        Assert.Equal("True", item.ImportUnitPrices(file))
         item.ImportCustomerPrices(file)
         item.ImportSupplierLengths(file)
+        Assert.Equal("False", item.ImportSupplierLengths(file & ".missing"))
         Assert.Contains("<ItemID>3</ItemID>", LastCall("p_obj_item_import_unitprices")("XML"))
         Assert.Contains("<ItemID>4</ItemID>", LastCall("p_obj_item_import_customerprices")("XML"))
         Assert.Contains("<ItemID>5</ItemID>", LastCall("p_obj_item_import_supplierlength")("XML"))
@@ -196,7 +197,7 @@ Public Class ItemTests
 
         Dim file As String = Path.GetTempFileName()
         IO.File.WriteAllText(file, "<Regions><SectionRegion><SectionTypeID>2</SectionTypeID><Region>UK</Region></SectionRegion><SectionRegion><SectionTypeID>3</SectionTypeID><Region>EU</Region></SectionRegion></Regions>")
-        Assert.False(section.Import(file, 1, New Object() {7}))
+        Assert.True(section.Import(file, 1, New Object() {7}))
         Assert.Equal(2, CallsTo("p_obj_sectiontype_import").Count)
         Assert.Equal("7", LastCall("p_obj_sectiontype_import")("p1"))
         Assert.Equal("EU", StandIn.Store.Records("sectiontype").Values.Last().Tables("SectionRegion").Rows(0)("Region"))

@@ -2,6 +2,7 @@ Imports System.IO
 Imports VelveTra.Base
 Imports VelveTra.SystemNotification
 Imports VelveTra.SystemSettings
+Imports VelveTra.Support
 Imports Xunit
 
 ' SYS-01 to SYS-20 and SYS-24: system settings through the database stand-in.
@@ -93,7 +94,7 @@ Public Class SystemTests
         Assert.Equal(1, language.GetRTLLanguageSetting("ar"))
         Dim file As String = Path.GetTempFileName()
         IO.File.WriteAllText(file, "<Language><Code>de</Code></Language>")
-        Assert.False(language.Import(file))
+        Assert.True(language.Import(file))
         Assert.Equal("<Language><Code>de</Code></Language>", LastCall("p_obj_language_import")("XML"))
         Dim export As String = Path.GetTempFileName()
         language.ExportLanguageFile(2, export, True)
@@ -107,7 +108,7 @@ Public Class SystemTests
         IO.File.WriteAllText(file, "<ItemCrossReference><region name=""UK""><sectionType sectionTypeName=""UB""><item ref=""UB1""/></sectionType><sectionType sectionTypeName=""UC""><item ref=""UC1""/></sectionType></region></ItemCrossReference>")
         Dim crossReference As New ItemCrossReference(User, Url)
         crossReference.SectionTypesToBeImported.Add("UC")
-        Assert.False(crossReference.Import(file))
+        Assert.True(crossReference.Import(file))
         Dim sent As String = CallsTo("p_obj_itemcrossreference_import").Single()("XML")
         Assert.StartsWith("<Import><ItemCrossReference><region name=""UK"">", sent)
         Assert.Contains("UC1", sent)
@@ -205,12 +206,12 @@ Public Class SystemTests
     Public Sub SYS12_FilesAreAttachedToRecords()
         Dim bytes As Byte() = {1, 2, 3, 250}
         Dim attachment As DataTable = T("SystemObjectAttachment", "SystemObjectID,SystemObjectKey,FileName", 7, 5, "drawing.pdf")
-        attachment.Columns.Add("FileImage", GetType(Object))
+        attachment.Columns.Add("FileImage", GetType(Byte()))
         attachment.Rows(0)("FileImage") = bytes
         Dim attachments As New SystemObjectAttachment(User, Url)
         Dim id As Integer = attachments.Insert(Data(attachment))
         Assert.Equal(Convert.ToBase64String(bytes), LastCall("p_obj_systemobjectattachment_insert")("FileImage"))
-        Assert.Equal("", StandIn.Store.Records("systemobjectattachment")(id).Tables(0).Rows(0)("FileImage"))
+        Assert.DoesNotContain("FileImage", LastCall("p_obj_systemobjectattachment_insert")("XML"))
 
         Dim update As DataTable = T("SystemObjectAttachment", "SystemObjectAttachmentID,FileName", id, "drawing-b.pdf")
         update.Columns.Add("FileImage", GetType(Byte()))
@@ -408,7 +409,14 @@ Public Class SystemTests
         Assert.Empty(tools.GetLicenceDetails().Tables)
         Assert.Throws(Of InvalidOperationException)(Sub() Given("p_obj_Licence_getbyid", T("Licence", "Value,Data", "SEATS", "99")))
         Assert.Throws(Of InvalidOperationException)(Sub() Given("master..xp_dongle", T("Dongle", "Valid", 1)))
+        For Each procedure As String In {"p_obj_licence_update", "p_sup_licence_import", "p_obj_essentials_licence_insert"}
+            Dim db As New Database(procedure, Url)
+            db.Add("@XML", "<Licence><LicenceID>1</LicenceID><Value>SEATS</Value><Data>50</Data></Licence>")
+            db.Execute(Database.ResultType.Scalar)
+        Next
         Assert.Equal("", tools.GetLicenceDetails("SEATS"))
+        Assert.Empty(tools.GetLicenceDetails().Tables)
+        Assert.Throws(Of Exception)(Function() tools.ValidateDongleSecurity(1, "guid"))
     End Sub
 
     <Fact>

@@ -108,12 +108,12 @@ Namespace ContractManagement.Detailed
                                              ByVal pblnUserRevalidate As Boolean, _
                                              ByRef NewItems As System.Data.DataTable)
 
-            ' GetChanges returns Nothing when no row has changed, and an empty DataSet takes its
-            ' place so the call below still goes ahead. Only changed rows are serialized, unlike
+            ' GetChanges returns Nothing when no row has changed, and an empty copy of the caller's
+            ' set takes its place so the call below still goes ahead. Only changed rows are serialized, unlike
             ' CADListingParse, which sends the whole DataSet. Edits below touch this copy, not
             ' pobjDataSet.
             Dim ldatChanges As DataSet = pobjDataSet.GetChanges()
-            If ldatChanges Is Nothing Then ldatChanges = New DataSet()
+            If ldatChanges Is Nothing Then ldatChanges = pobjDataSet.Clone()
 
 #Region " -- Items Added Automatically, between Database Calls -- "
             ' Copies ItemID onto changed rows matched by ContractDetailedCADListingID, and
