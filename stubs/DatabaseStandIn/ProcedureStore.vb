@@ -1,7 +1,8 @@
 ' Stand-in for the product database: answers each stored-procedure call of the library from an
 ' in-memory store. Records of <prefix>_<object>_<verb> procedures are kept per object (an
 ' essentials_ prefix names the same object); every other procedure answers from the result sets
-' stored under its own name. There is no dongle and no licence here, and nothing can give them data.
+' stored under its own name. There is no dongle and no licence here: every licence procedure keeps
+' nothing and answers nothing, and nothing can give them data.
 Imports System.Globalization
 Imports System.IO
 Imports System.Text.RegularExpressions
@@ -59,8 +60,10 @@ Public Class ProcedureStore
         Return name
     End Function
 
+    Private Shared ReadOnly LicenceProcedure As New Regex("^p_[a-z0-9]+_(?:essentials_)?licence_")
+
     Private Shared Function Unlicensed(ByVal name As String) As Boolean
-        Return name = "xp_dongle" OrElse name = "sp_help" OrElse name.StartsWith("p_obj_licence_")
+        Return name = "xp_dongle" OrElse name = "sp_help" OrElse LicenceProcedure.IsMatch(name)
     End Function
 
     ''' <summary>Stores the result sets a procedure answers with. The licence and dongle take none.</summary>
@@ -137,7 +140,8 @@ Public Class ProcedureStore
         If theCall.Procedure = "xp_dongle" OrElse (theCall.Procedure = "sp_help" AndAlso theCall("objname") = "xp_dongle") Then
             Throw New ProcedureException("Could not find stored procedure 'master..xp_dongle'.")
         End If
-        If Not Unlicensed(theCall.Procedure) AndAlso mResultSets.ContainsKey(theCall.Procedure) Then
+        If Unlicensed(theCall.Procedure) Then Return New DataSet
+        If mResultSets.ContainsKey(theCall.Procedure) Then
             Return Stored(mResultSets(theCall.Procedure), theCall)
         End If
         Dim match As Match = RecordProcedure.Match(theCall.Procedure)
@@ -240,7 +244,6 @@ Public Class ProcedureStore
         Select Case verb
             Case "insert"
                 If xml Is Nothing Then Return Nothing
-                If objectName = "licence" Then Throw New ProcedureException("There is no licence to insert.")
                 Dim record As DataSet = ReadData(xml)
                 Dim key As Integer = NextKey(objectName)
                 If record.Tables.Count > 0 Then
