@@ -1,18 +1,18 @@
 -- Stand-in for the QuickBooks company file that SystemSettings.QuickBooksInterface writes through
--- ODBC: the lists its lookups read and the three tables its INSERTs write, all as plain text.
-SET client_min_messages = warning;
+-- ODBC (MariaDB): the lists its lookups read and the three tables its INSERTs write, all as plain text.
+-- Table names are spelt as the code's SQL spells them; MariaDB on Linux tells their case apart.
 DROP TABLE IF EXISTS Customer, Item, TaxCode, Terms, Vendor, Employee, Account, ItemService, PayrollItemWage,
     BillItemLine, InvoiceLine, TimeTracking;
 
-CREATE TABLE Customer (ListID text PRIMARY KEY, Name text NOT NULL, FullName text, ParentRefListID text);
-CREATE TABLE Item (ListID text PRIMARY KEY, Name text NOT NULL, FullName text NOT NULL);
-CREATE TABLE TaxCode (ListID text PRIMARY KEY, Name text NOT NULL);
-CREATE TABLE Terms (ListID text PRIMARY KEY, Name text NOT NULL);
-CREATE TABLE Vendor (ListID text PRIMARY KEY, Name text NOT NULL);
-CREATE TABLE Employee (ListID text PRIMARY KEY, Name text NOT NULL);
-CREATE TABLE Account (ListID text PRIMARY KEY, Name text NOT NULL);
-CREATE TABLE ItemService (ListID text PRIMARY KEY, Name text NOT NULL);
-CREATE TABLE PayrollItemWage (ListID text PRIMARY KEY, Name text NOT NULL);
+CREATE TABLE Customer (ListID varchar(50) PRIMARY KEY, Name text NOT NULL, FullName text, ParentRefListID text);
+CREATE TABLE Item (ListID varchar(50) PRIMARY KEY, Name text NOT NULL, FullName text NOT NULL);
+CREATE TABLE TaxCode (ListID varchar(50) PRIMARY KEY, Name text NOT NULL);
+CREATE TABLE Terms (ListID varchar(50) PRIMARY KEY, Name text NOT NULL);
+CREATE TABLE Vendor (ListID varchar(50) PRIMARY KEY, Name text NOT NULL);
+CREATE TABLE Employee (ListID varchar(50) PRIMARY KEY, Name text NOT NULL);
+CREATE TABLE Account (ListID varchar(50) PRIMARY KEY, Name text NOT NULL);
+CREATE TABLE ItemService (ListID varchar(50) PRIMARY KEY, Name text NOT NULL);
+CREATE TABLE PayrollItemWage (ListID varchar(50) PRIMARY KEY, Name text NOT NULL);
 
 CREATE TABLE BillItemLine (VendorRefListID text, APAccountRefListID text, TxnDate text, DueDate text, RefNumber text,
     TermsRefListID text, Memo text, ItemLineItemRefListID text, ItemLineDesc text, ItemLineQuantity text, ItemLineCost text,

@@ -2,19 +2,16 @@ Imports System.Data.Odbc
 Imports VelveTra.SystemSettings
 Imports Xunit
 
-' SYS-22: invoices and timesheets are written into the accounts through ODBC, here the QuickBooks
-' stand-in of stubs/QuickBooks (PostgreSQL behind psqlODBC under the QuickBooks driver name).
-' Purchase invoices (type 1) send their dates as {d'...'} literals, which psqlODBC's escape parser
-' refuses, so only their account-code check runs here.
+' SYS-22: bills, invoices and timesheets are written into the accounts through ODBC, here the
+' QuickBooks stand-in of stubs/QuickBooks (MariaDB behind MariaDB Connector/ODBC under the QuickBooks
+' driver name).
 Public Class QuickBooksTests
     Inherits StandInTest
 
     Private Const Company As String = "Driver={QODBC Driver for QuickBooks};"
 
     Shared Sub New()
-        For Each setting As String() In {({"PGHOST", "127.0.0.1"}), ({"PGDATABASE", "quickbooks"}), ({"PGUSER", "quickbooks"}), ({"PGPASSWORD", "quickbooks"})}
-            If Environment.GetEnvironmentVariable(setting(0)) Is Nothing Then Environment.SetEnvironmentVariable(setting(0), setting(1))
-        Next
+        If Environment.GetEnvironmentVariable("MYSQL_TCP_PORT") Is Nothing Then Environment.SetEnvironmentVariable("MYSQL_TCP_PORT", "3307")
     End Sub
 
     Public Sub New()
@@ -26,10 +23,13 @@ Public Class QuickBooksTests
              "INSERT INTO Employee VALUES ('E1', 'Ann Lee'); INSERT INTO ItemService VALUES ('S1', 'Welding'); INSERT INTO PayrollItemWage VALUES ('P1', 'Hourly Pay')")
     End Sub
 
+    ''' <summary>Runs each statement of the text in its own command, as the driver takes one at a time.</summary>
     Private Shared Sub Exec(ByVal sql As String)
         Using connection As New OdbcConnection(Company)
             connection.Open()
-            Call New OdbcCommand(sql, connection).ExecuteNonQuery()
+            For Each statement As String In sql.Split(";"c)
+                Call New OdbcCommand(statement, connection).ExecuteNonQuery()
+            Next
         End Using
     End Sub
 
@@ -46,6 +46,14 @@ Public Class QuickBooksTests
                  "Steel Supplies", "4000", "2026-01-05", "2026-02-04", "PI-1", "30 Days", "O'Neil's order", "Materials:Steel", DBNull.Value, "IPE200", 2, 12.5, 25.0, "Hall A", "Acme", "S", 1.0,
                  "Steel Supplies", accountCode, "2026-01-05", "2026-02-04", "PI-1", "30 Days", "", "Materials:Steel", "Plate", "PL10", 1, 3.456, 3.456, DBNull.Value, DBNull.Value, "S", 1.0)
     End Function
+
+    <Fact>
+    Public Sub SYS22_PurchaseInvoiceLinesMakeOneBill()
+        Assert.NotNull(New QuickBooksInterface(Bills("4000"), 1))
+        Dim lines As DataRowCollection = Rows("SELECT VendorRefListID, TxnDate, RefNumber, Memo, ItemLineDesc, ItemLineCost, ItemLineCustomerRefListID, FQSaveToCache FROM BillItemLine ORDER BY FQSaveToCache DESC").Rows
+        Assert.Equal({"V1", "2026-01-05", "PI-1", "O'Neil's order", "IPE200", "12.50", "J1", "1"}, lines(0).ItemArray.Select(Function(v) v.ToString()).ToArray())
+        Assert.Equal({"3.46", "", "0"}, {lines(1)("ItemLineCost").ToString(), lines(1)("ItemLineCustomerRefListID").ToString(), lines(1)("FQSaveToCache").ToString()})
+    End Sub
 
     <Fact>
     Public Sub SYS22_SalesInvoiceLinesAreWritten()
