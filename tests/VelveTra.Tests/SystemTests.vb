@@ -411,7 +411,7 @@ Public Class SystemTests
         Assert.Throws(Of InvalidOperationException)(Sub() Given("master..xp_dongle", T("Dongle", "Valid", 1)))
         For Each procedure As String In {"p_obj_licence_update", "p_sup_licence_import", "p_obj_essentials_licence_insert"}
             Dim db As New Database(procedure, Url)
-            db.Add("@XML", "<Licence><LicenceID>1</LicenceID><Value>SEATS</Value><Data>50</Data></Licence>")
+            db.Add("@XML", "<Licence><LicenceID>0</LicenceID><Value>SEATS</Value><Data>50</Data></Licence>")
             db.Execute(Database.ResultType.Scalar)
         Next
         Assert.Equal("", tools.GetLicenceDetails("SEATS"))
