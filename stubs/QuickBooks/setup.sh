@@ -26,12 +26,12 @@ if [ ! -d "$QUICKBOOKS_DATA/mysql" ]; then
   chown mysql:mysql "$QUICKBOOKS_DATA"
   mariadb-install-db --no-defaults --user=mysql --datadir="$QUICKBOOKS_DATA" --auth-root-authentication-method=socket >/dev/null
 fi
-ping() { mariadb-admin --no-defaults --socket="$socket" ping >/dev/null 2>&1; }
-if ! ping; then
+server_up() { mariadb-admin --no-defaults --socket="$socket" ping >/dev/null 2>&1; }
+if ! server_up; then
   setsid mariadbd --no-defaults --user=mysql --datadir="$QUICKBOOKS_DATA" --socket="$socket" \
     --pid-file="$QUICKBOOKS_DATA/mysqld.pid" --bind-address=127.0.0.1 --port="$MYSQL_TCP_PORT" \
     --init-connect='USE quickbooks' </dev/null >"$QUICKBOOKS_DATA/server.log" 2>&1 &
-  until ping; do sleep 1; done
+  until server_up; do sleep 1; done
 fi
 
 # Once: root@localhost may sign in over TCP with no password and keeps rights on quickbooks only,

@@ -85,22 +85,25 @@ Public Class DatabaseTests
         proxy.Start()
         Dim accept As New Threading.Thread(
             Sub()
-                Do
-                    Dim client As TcpClient = proxy.AcceptTcpClient()
-                    Dim server As New TcpClient("127.0.0.1", StandIn.Port)
-                    Dim head As String = ""
-                    Do Until head.EndsWith(vbCrLf & vbCrLf)
-                        head &= ChrW(client.GetStream().ReadByte())
+                Try
+                    Do
+                        Dim client As TcpClient = proxy.AcceptTcpClient()
+                        Dim server As New TcpClient("127.0.0.1", StandIn.Port)
+                        Dim head As String = ""
+                        Do Until head.EndsWith(vbCrLf & vbCrLf)
+                            head &= ChrW(client.GetStream().ReadByte())
+                        Loop
+                        Dim request As Byte() = Text.Encoding.ASCII.GetBytes(head.Replace("http://0.0.0.0:1/", "http://127.0.0.1:1/").Replace("Proxy-Connection: keep-alive", "Connection: close"))
+                        server.GetStream().Write(request, 0, request.Length)
+                        ' The body goes on in the background; it ends with an error once the connection closes.
+                        client.GetStream().CopyToAsync(server.GetStream())
+                        server.GetStream().CopyTo(client.GetStream())
+                        client.Close()
+                        server.Close()
                     Loop
-                    Dim request As Byte() = Text.Encoding.ASCII.GetBytes(head.Replace("http://0.0.0.0:1/", "http://127.0.0.1:1/").Replace("Proxy-Connection: keep-alive", "Connection: close"))
-                    server.GetStream().Write(request, 0, request.Length)
-                    Dim body As New Threading.Thread(Sub() client.GetStream().CopyTo(server.GetStream()))
-                    body.IsBackground = True
-                    body.Start()
-                    server.GetStream().CopyTo(client.GetStream())
-                    client.Close()
-                    server.Close()
-                Loop
+                Catch ex As SocketException
+                    ' The proxy was stopped.
+                End Try
             End Sub)
         accept.IsBackground = True
         accept.Start()
