@@ -318,9 +318,9 @@ Namespace ContractManagement
             oDatasetLocations.Tables.Add("InventoryLocations")
             oDatasetLocations.Tables("InventoryLocations").Columns.Add("InventoryLocationID", GetType(Integer))
 
-            ' InventoryLookup must be a comma-separated list of integers. An empty string splits
-            ' into one empty entry, and CInt then throws.
-            sValues = InventoryLookup.Split(CChar(","))
+            ' InventoryLookup is a comma-separated list of integers. Empty entries are dropped, so
+            ' an empty string gives no locations.
+            sValues = InventoryLookup.Split(New Char() {CChar(",")}, StringSplitOptions.RemoveEmptyEntries)
 
             For Each sValue As String In sValues
 

@@ -188,9 +188,13 @@ Public Class Estimate
 
         Dim objDB As VelveTra.Support.Database
 
-        objDB = New VelveTra.Support.Database("p_obj_estimate_cadlisting_load", ConnectString, True)
+        objDB = New VelveTra.Support.Database("p_obj_estimate_cadlisting_createestimate", ConnectString, True)
         objDB.Add("@username", UserName)
         objDB.Add("@XML", tobjDataSet.GetXml)
+        objDB.Add("@Name", tstrName)
+        objDB.Add("@EstimateType", tintEstimateType)
+        objDB.Add("@FittingsMode", tblnFittingMode)
+        objDB.Add("@LabourMatrix", tintLabourMatrix)
         objDB.Add("@SessionGUID", SessionGUID)
 
         objDB.Execute(VelveTra.Support.Database.ResultType.Scalar, False, True)

@@ -32,12 +32,12 @@ Public Class EstimateAssembly
 
     End Sub
 
-    Public Function GetEstimateAssemblyItems(ByVal pintEstimateAssemblyID As Short) As DataSet
+    Public Function GetEstimateAssemblyItems(ByVal pintEstimateAssemblyID As Integer) As DataSet
 
         Dim objDB As VelveTra.Support.Database
         objDB = New VelveTra.Support.Database("p_obj_estimateassembly_get_estimateassemblyitems", ConnectString, True)
         objDB.Add("@username", UserName)
-        objDB.Add("@id", CInt(pintEstimateAssemblyID))
+        objDB.Add("@id", pintEstimateAssemblyID)
         Dim ds As DataSet = DirectCast(objDB.Execute(VelveTra.Support.Database.ResultType.DataSet, False, True), DataSet)
         ' The first table is renamed only when one is returned; an empty result comes back
         ' unnamed.

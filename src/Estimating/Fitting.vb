@@ -197,13 +197,20 @@ Namespace Estimating
         End Function
 
         ''' <summary>
-        ''' This permanently overwrites StoredProcImport and TableAlias1. Afterwards,
-        ''' GetItemPriceMatrix on the same instance names its data set "ItemExtraRatesObject".
+        ''' StoredProcImport and TableAlias1 point at the extra rates for this call only, and are
+        ''' put back afterwards, even when the import throws.
         ''' </summary>
         Public Function ImportItemExtraRates(ByVal pXMLFileName As String, Optional ByVal pBatchSize As Integer = 1, Optional ByVal tarrParameters() As Object = Nothing) As Boolean
+            Dim strSaveImportSP As String = Me.StoredProcImport
+            Dim strSaveTableAlias1 As String = Me.TableAlias1
             Me.StoredProcImport = "p_obj_item_extra_rates_import"
             Me.TableAlias1 = "ItemExtraRates"
-            Return MyBase.Import(pXMLFileName, pBatchSize, tarrParameters)
+            Try
+                Return MyBase.Import(pXMLFileName, pBatchSize, tarrParameters)
+            Finally
+                Me.StoredProcImport = strSaveImportSP
+                Me.TableAlias1 = strSaveTableAlias1
+            End Try
         End Function
 
 #End Region

@@ -186,12 +186,12 @@ Public Class Item
         ' these names, so each rename has to run before the relation that uses it.
         ds.Tables(0).TableName = "Item History"
         ' The second table is linked only when it has a TransactionName column.
-        If ds.Tables.Count > 1 And ds.Tables(1).Columns.Contains("TransactionName") Then
+        If ds.Tables.Count > 1 AndAlso ds.Tables(1).Columns.Contains("TransactionName") Then
             ds.Tables(1).TableName = "Transactions"
             Dim relTransactions As New DataRelation("Transactions", ds.Tables("Item History").Columns("ItemInventoryID"), ds.Tables("Transactions").Columns("ItemInventoryID"))
             ds.Relations.Add(relTransactions)
         End If
-        If ds.Tables.Count > 2 And ds.Tables(2).Columns.Contains("TransactionLineType") Then
+        If ds.Tables.Count > 2 AndAlso ds.Tables(2).Columns.Contains("TransactionLineType") Then
             ds.Tables(2).TableName = "Transaction Details"
             ' The parent here is "Transactions", the name the block above gives to table 1.
             Dim relTransactionDetails As New DataRelation("Transaction Details", ds.Tables("Transactions").Columns("TransactionID"), ds.Tables("Transaction Details").Columns("TransactionID"))

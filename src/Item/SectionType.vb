@@ -123,6 +123,8 @@ Namespace Item
                 ' Every load failure, including a missing or locked file, is reported with this
                 ' one message, and the original exception is discarded.
                 Throw New Exception("Invalid file format")
+            Finally
+                If xtr IsNot Nothing Then xtr.Close()
             End Try
 
             Dim intProcessedCount As Integer = 0

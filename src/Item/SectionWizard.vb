@@ -54,7 +54,8 @@ Public Class SectionWizard
             ' the same Region in the merged document.
             _currentId = _currentDoc.SelectSingleNode("/root/SectionLibrary/Region/SectionType").ParentNode.Attributes("RID").Value
             ' The first export becomes the base document, and each later export adds only its
-            ' SectionType node.
+            ' SectionType node, or its whole Region when the merged document has no Region with
+            ' that RID yet.
             If _ResultDoc.ChildNodes.Count = 0 Then
                 _ResultDoc.LoadXml(_ExportedXmlString)
             Else
@@ -63,7 +64,11 @@ Public Class SectionWizard
                 Dim _importedNode As XmlNode = _ResultDoc.ImportNode(_currentDoc.SelectSingleNode("/root/SectionLibrary/Region/SectionType"), True)
                 Dim _region As XmlNode = _ResultDoc.SelectSingleNode("/root/SectionLibrary/Region[@RID=""" & _currentId & """]")
 
-                _region.InsertAfter(_importedNode, _region.ChildNodes(_region.SelectNodes("/root/SectionLibrary/Region/SectionType").Count - 1))
+                If _region Is Nothing Then
+                    _ResultDoc.SelectSingleNode("/root/SectionLibrary").AppendChild(_ResultDoc.ImportNode(_currentDoc.SelectSingleNode("/root/SectionLibrary/Region"), True))
+                Else
+                    _region.InsertAfter(_importedNode, _region.SelectSingleNode("SectionType[last()]"))
+                End If
             End If
         Next
 
@@ -89,7 +94,11 @@ Public Class SectionWizard
         _readerXtr.XmlResolver = Nothing
         Dim _inputXmlDoc As Xml.XmlDocument = New Xml.XmlDocument
 
-        _inputXmlDoc.Load(_readerXtr)
+        Try
+            _inputXmlDoc.Load(_readerXtr)
+        Finally
+            _readerXtr.Close()
+        End Try
 
 
         Dim _importDatabase As Database = New Database(Me.StoredProcImport, Me.ConnectString, True)

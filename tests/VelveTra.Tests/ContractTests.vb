@@ -363,6 +363,8 @@ Public Class ContractTests
         Assert.Equal({"4", "2", "1", "0"}, {sent("MaterialSource"), sent("PrelimAllocations"), sent("UseFreeInventory"), sent("UseFreePurchaseOrders")})
         Assert.Contains("<InventoryLocationID>6</InventoryLocationID>", sent("InventoryLocations"))
         Assert.Contains("<Facilities>", sent("Facilities"))
+        Call New Customer.ContractNesting(User, Url).GetCustomerWizard(source, 5, 2, 1, 1, True, False, False, Facilities, 1, "", 6000, 12000, 500)
+        Assert.DoesNotContain("InventoryLocationID", LastCall("p_obj_contractnesting_getcustomerwizard")("InventoryLocations"))
 
         Dim detailed As DataSet = New ContractDetailedNesting(User, Url).GetDetailedWizard(source, 5, 2, 3, 1, True, True, True, True, Facilities, 1, "4", 6000, 12000, 500, 9)
         Assert.Equal({"PrelimMapping", "LengthsMapping"}, Names(detailed).Skip(5).ToArray())

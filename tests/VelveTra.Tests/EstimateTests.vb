@@ -49,8 +49,9 @@ Public Class EstimateTests
         estimate.CADListingPerformPlateLogic(21, Session)
         estimate.CADListingLoad(listing, Session)
         estimate.CADListingCreateEstimate(listing, "E-300", 1, True, 2, Session)
-        Assert.Equal(2, CallsTo("p_obj_estimate_cadlisting_load").Count)
-        Assert.Equal("1", CallsTo("p_obj_estimate_cadlisting_load")(0)("PersistCrossReferences"))
+        Assert.Equal("1", CallsTo("p_obj_estimate_cadlisting_load").Single()("PersistCrossReferences"))
+        Dim created = LastCall("p_obj_estimate_cadlisting_createestimate")
+        Assert.Equal({"E-300", "1", "1", "2", Session}, {created("Name"), created("EstimateType"), created("FittingsMode"), created("LabourMatrix"), created("SessionGUID")})
         estimate.CADListingDelete(21, Session, True)
         Assert.Equal({"21", "1", Session}, {LastCall("p_obj_estimate_cadlisting_delete")("ID"), LastCall("p_obj_estimate_cadlisting_delete")("NewEstimate"), LastCall("p_obj_estimate_cadlisting_delete")("SessionGUID")})
     End Sub
@@ -202,6 +203,9 @@ Public Class EstimateTests
         Given("p_obj_estimateassemblyitemfitting_save_as_new", T("R", "NewID", 34))
         Dim assembly As New EstimateAssembly(User, Url)
         Assert.Equal("IPE200", assembly.GetEstimateAssemblyItems(31).Tables("EstimateAssemblyItem").Rows(0)("Item"))
+        Dim largeID As Integer = 40000
+        assembly.GetEstimateAssemblyItems(largeID)
+        Assert.Equal("40000", LastCall("p_obj_estimateassembly_get_estimateassemblyitems")("id"))
         Assert.Equal(32, assembly.SaveAsNew(Data(T("EstimateAssembly", "Name", "Frame"))))
         Dim item As New EstimateAssemblyItem(User, Url)
         Assert.Equal({"EstimateAssemblyItemExtra", "EstimateAssemblyItemExtra_Meta"}, Names(item.GetExtras(5)))

@@ -89,6 +89,8 @@ Public Class ItemTests
         Dim history As DataSet = item.ItemHistory(9)
         Dim transaction As DataRow = history.Tables("Item History").Rows(0).GetChildRows("Transactions").Single()
         Assert.Equal("Line", transaction.GetChildRows("Transaction Details").Single()("TransactionLineType"))
+        Given("p_obj_item_history", T("Table", "ItemInventoryID", 9))
+        Assert.Equal(0, item.ItemHistory(9).Relations.Count)
 
         Given("p_obj_item_view_status", T("Table", "ItemID", 3), T("Table1", "ItemID,InventoryStatus", 3, "Free"), T("Table2", "InventoryStatus,Classification", "Free", "A"),
               T("Table3", "ItemID", 3), T("Table4", "ItemID", 3), T("Table5", "ItemID,WorkOrderType", 3, 1), T("Table6", "WorkOrderType,ProductionWorkOrderID", 1, 50),
@@ -208,8 +210,10 @@ Public Class ItemTests
         Dim section As New SectionType(User, Url)
         section.Insert(Data(T("SectionType", "Name", "UB")))
         section.Insert(Data(T("SectionType", "Name", "UC")))
+        section.Insert(Data(T("SectionType", "Name", "UD")))
         Given("p_obj_sectionlibrary_export", T("X", "XML,SectionTypeID", "<SectionLibrary><Region RID=""1""><SectionType Name=""UB""/></Region></SectionLibrary>", 1,
-                                                "<SectionLibrary><Region RID=""1""><SectionType Name=""UC""/></Region></SectionLibrary>", 2))
+                                                "<SectionLibrary><Region RID=""2""><SectionType Name=""UD""/></Region></SectionLibrary>", 2,
+                                                "<SectionLibrary><Region RID=""1""><SectionType Name=""UC""/></Region></SectionLibrary>", 3))
         Given("p_obj_sectionlibrary_import", T("R", "Imported", True))
         Given("p_obj_sectionwizard_get_all_data", Numbered(4))
         Given("p_obj_sectionwizard_process", T("R", "ApplyMaskToNewData,Changed", True, 3))
@@ -217,7 +221,7 @@ Public Class ItemTests
 
         Dim library As New Xml.XmlDocument
         library.LoadXml(wizard.Export())
-        Assert.Equal({"UB", "UC"}, library.SelectNodes("/root/SectionLibrary/Region/SectionType").Cast(Of Xml.XmlElement)().Select(Function(e) e.GetAttribute("Name")).ToArray())
+        Assert.Equal({"1:UB", "1:UC", "2:UD"}, library.SelectNodes("/root/SectionLibrary/Region/SectionType").Cast(Of Xml.XmlElement)().Select(Function(e) CType(e.ParentNode, Xml.XmlElement).GetAttribute("RID") & ":" & e.GetAttribute("Name")).ToArray())
         Dim file As String = Path.GetTempFileName()
         IO.File.WriteAllText(file, "<SectionLibrary><Region RID=""1""/></SectionLibrary>")
         Assert.True(wizard.Import(file))

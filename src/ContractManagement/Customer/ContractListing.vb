@@ -76,14 +76,16 @@ Namespace ContractManagement.Customer
 
         Public Overrides Function GetUserFieldData(ByVal pIntID As Integer) As DataSet
             ' User fields are keyed under CustomerListing, the same name GetBusinessObjectName
-            ' returns.
+            ' returns. The alias is set back afterwards, as in the update methods below.
             TableAlias1 = "CustomerListing"
-            Return MyBase.GetUserFieldData(pIntID)
+            GetUserFieldData = MyBase.GetUserFieldData(pIntID)
+            TableAlias1 = "ContractListing"
         End Function
 
         Public Overrides Function GetUserFields() As DataSet
             TableAlias1 = "CustomerListing"
-            Return MyBase.GetUserFields()
+            GetUserFields = MyBase.GetUserFields()
+            TableAlias1 = "ContractListing"
         End Function
 
         Public Overrides Sub UpdateUserFieldData(ByVal tintEntityID As Integer, ByVal objDataSet As System.Data.DataSet)

@@ -91,9 +91,9 @@ Namespace ContractManagement.Customer
             objDataSetInventoryLocations.Tables("InventoryLocations").Columns.Add("InventoryLocationID", GetType(Integer))
 
             'put the location id's in a dataset to put into the stored proc.
-            For Each strInventoryLocation In InventoryLookup.Split(","c)
-                ' InventoryLookup must be a comma-separated list of integers, so "3,7" gives two
-                ' rows. An empty string yields one empty entry, which CInt rejects.
+            For Each strInventoryLocation In InventoryLookup.Split(New Char() {","c}, StringSplitOptions.RemoveEmptyEntries)
+                ' InventoryLookup is a comma-separated list of integers, so "3,7" gives two rows.
+                ' Empty entries are dropped, so an empty string gives no rows.
                 objRow = objDataSetInventoryLocations.Tables("InventoryLocations").NewRow
                 objRow("InventoryLocationID") = CInt(strInventoryLocation)
                 objDataSetInventoryLocations.Tables("InventoryLocations").Rows.Add(objRow)

@@ -710,11 +710,13 @@ Namespace ContractManagement.Detailed
         Public Overrides Function GetUserFieldData(ByVal pIntID As Integer) As DataSet
 
             ' TableAlias1 is shared instance state. The base user-field methods read it, and the
-            ' methods here name their DataSets from it. The two Get overrides leave it set to
-            ' ContractDetailedListing afterwards.
+            ' methods here name their DataSets from it. Each override sets it back to
+            ' ContractListing after the base call.
             TableAlias1 = "ContractDetailedListing"
 
-            Return MyBase.GetUserFieldData(pIntID)
+            GetUserFieldData = MyBase.GetUserFieldData(pIntID)
+
+            TableAlias1 = "ContractListing"
 
         End Function
 
@@ -722,7 +724,9 @@ Namespace ContractManagement.Detailed
 
             TableAlias1 = "ContractDetailedListing"
 
-            Return MyBase.GetUserFields()
+            GetUserFields = MyBase.GetUserFields()
+
+            TableAlias1 = "ContractListing"
 
         End Function
 

@@ -110,10 +110,10 @@ Namespace ContractManagement.Detailed
 
             dsInventory.Tables.Add("InventoryLocations")
             dsInventory.Tables("InventoryLocations").Columns.Add("InventoryLocationID", GetType(System.Int32))
-            ' InventoryLookup must be a comma-separated list of integers, for example "3,7,12". An
-            ' empty string or a trailing comma gives an empty entry that CInt cannot convert, and
-            ' Nothing fails at Split.
-            For Each strLocation As String In InventoryLookup.Split(","c)
+            ' InventoryLookup is a comma-separated list of integers, for example "3,7,12". Empty
+            ' entries, as from an empty string or a trailing comma, are dropped, and Nothing fails
+            ' at Split.
+            For Each strLocation As String In InventoryLookup.Split(New Char() {","c}, StringSplitOptions.RemoveEmptyEntries)
                 adrLocation = dsInventory.Tables("InventoryLocations").NewRow
                 adrLocation("InventoryLocationID") = CInt(strLocation)
                 dsInventory.Tables("InventoryLocations").Rows.Add(adrLocation)
