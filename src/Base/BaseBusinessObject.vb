@@ -346,6 +346,8 @@ Namespace Base
                 ' Any read or parse failure is reported as this one message, and the original
                 ' exception is dropped.
                 Throw New Exception("Invalid file format")
+            Finally
+                If lReader IsNot Nothing Then lReader.Close()
             End Try
 
 

@@ -130,15 +130,21 @@ Namespace Nesting
                 CType(tobjDataSet, DataSet).Tables(0).Rows(0)("ProductionWorkstationID") = Me.ProductionWorkStationID
                 workstationvalueset = True
 
-                ' These are cached before MyBase.Update runs, so they stay set even if the update
-                ' fails. A null in any of the three columns throws when converted to Double.
+                ' These are cached before MyBase.Update runs. If the update fails the flag is
+                ' cleared, so GetByID reads the database again. A null in any of the three columns
+                ' throws when converted to Double.
                 workstationsawblade = CType(tobjDataSet, DataSet).Tables(0).Rows(0)("SawBladeThick")
                 workstationendzone = CType(tobjDataSet, DataSet).Tables(0).Rows(0)("GripEndZone")
                 workstationAngleFillerGap = CType(tobjDataSet, DataSet).Tables(0).Rows(0)("AngleFillerGap")
             End If
 
 
-            MyBase.Update(tobjDataSet)
+            Try
+                MyBase.Update(tobjDataSet)
+            Catch
+                workstationvalueset = False
+                Throw
+            End Try
 
         End Sub
 

@@ -69,9 +69,9 @@ Namespace Report
                 oDS = oProc.Execute(VelveTra.Support.Database.ResultType.DataSet, False, tReturnRecords)
             End If
             
-            ' This assumes the procedure returned at least one table.
+            ' A procedure that returns no result set leaves the data set with no tables.
             oDS.DataSetName = "Results"
-            oDS.Tables(0).TableName = "Results"
+            If oDS.Tables.Count > 0 Then oDS.Tables(0).TableName = "Results"
 
             Return oDS
         End Function

@@ -494,7 +494,7 @@ Namespace Support
                     Case ResultType.DataReader
                         If mConnectionType = ConnectionType.SQLConnection Then
                             Try
-                                objResult = mobjCommand.ExecuteReader
+                                objResult = mobjCommand.ExecuteReader(CommandBehavior.CloseConnection)
                             Catch ex As Exception
                                 ' Error 1205 means this session was chosen as a deadlock victim.
                                 ' The call is retried exactly once, after the log and wait in
@@ -504,7 +504,7 @@ Namespace Support
                                         AndAlso CType(ex, SqlException).Errors(0).Number = 1205 Then
                                     ' Deadlock
                                     LogDeadlock(CType(ex, SqlException).Number, CType(ex, SqlException).ErrorCode, ex.Message)
-                                    objResult = mobjCommand.ExecuteReader
+                                    objResult = mobjCommand.ExecuteReader(CommandBehavior.CloseConnection)
                                 Else
                                     If TypeOf (ex) Is SqlException Then
                                         ' Other SQL errors are logged without a wait. LogDeadlock
@@ -555,9 +555,9 @@ Namespace Support
 
                             objDataAdapter = Nothing
 
-                            ' The Finally block still runs after this Return and closes the
-                            ' connection. The filled DataSet does not depend on that connection.
-                            Return objResultset
+                            ' Returned below, after the commit. The filled DataSet does not
+                            ' depend on the connection that the Finally block closes.
+                            objResult = objResultset
                         Else
 
                             objMISRemoteConnection = New SelvaTo.StruMISRemoteConnection()
@@ -732,8 +732,9 @@ Namespace Support
                 End If
             Finally
                 ' The command and connection are disposed after every SQL call, so each instance
-                ' serves exactly one Execute.
-                If mConnectionType = ConnectionType.SQLConnection Then
+                ' serves exactly one Execute. A returned DataReader keeps the connection open
+                ' until the caller closes the reader.
+                If mConnectionType = ConnectionType.SQLConnection AndAlso Not TypeOf objResult Is SqlDataReader Then
                     mobjCommand.Dispose()
                     mobjConnection.Close()
                     mobjConnection.Dispose()
@@ -823,9 +824,8 @@ Namespace Support
                 Loop
 
                 objDataReader.Close()
-                ' GetBuffer returns the stream's internal array, which can be longer than the
-                ' bytes written. The bytes after the data are zero.
-                Return objStreamOut.GetBuffer
+                ' ToArray holds only the bytes written.
+                Return objStreamOut.ToArray
             Catch ex As Exception
                 Throw ex
             Finally
@@ -907,6 +907,8 @@ Namespace Support
             Catch ex As Exception
                 ' Any failure counts as "exists", so the constructor then reports a login failure.
                 Return True
+            Finally
+                pSqlConnection.Dispose()
             End Try
 
         End Function

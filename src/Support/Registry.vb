@@ -16,7 +16,8 @@ Public Class Registry
             ' A missing key reads as an empty string, not Nothing.
             Return ""
         Else
-            Return CStr(lobjRegistryKey.GetValue(tstrRegName))
+            GetRegistryKey = CStr(lobjRegistryKey.GetValue(tstrRegName))
+            lobjRegistryKey.Close()
         End If
 
     End Function
@@ -28,6 +29,7 @@ Public Class Registry
         ' CreateSubKey also opens an existing key, so repeated saves reuse it.
         lobjRegistryKey = Microsoft.Win32.Registry.CurrentUser.CreateSubKey(tstrRegKey)
         lobjRegistryKey.SetValue(tstrRegName, tstrRegValue)
+        lobjRegistryKey.Close()
 
     End Sub
 

@@ -18,9 +18,8 @@ Public Class SQLExceptionWithErrorCode
 
 
     Public Sub New(ByVal ErrorMessage As String, ByVal SqlException As SqlException)
-        ' The SqlException's own InnerException becomes the inner exception, not the SqlException
-        ' itself.
-        MyBase.New(ErrorMessage, SqlException.InnerException)
+        ' The SqlException itself is kept as the inner exception.
+        MyBase.New(ErrorMessage, SqlException)
 
 
         ' Extract the error code from an error message if there is one

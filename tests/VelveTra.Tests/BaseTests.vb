@@ -60,6 +60,8 @@ Public Class BaseTests
         If IO.File.Exists(log) Then IO.File.Delete(log)
 
         Assert.True(grade.Import(file))
+        Using IO.File.Open(file, FileMode.Open, FileAccess.ReadWrite, FileShare.None)
+        End Using
 
         Assert.Equal(New Integer() {1}, duplicates.ToArray())
         Assert.Equal(2, CallsTo("p_obj_grade_import").Count)

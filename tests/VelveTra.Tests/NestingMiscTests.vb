@@ -26,6 +26,9 @@ Public Class NestingMiscTests
         Dim workstation As DataSet = nesting.GetByID(1)
         Assert.Equal(New Object() {3.5, 70.0, 1.5}, {workstation.Tables(0).Rows(0)("SawBladeThick"), workstation.Tables(0).Rows(0)("GripEndZone"), workstation.Tables(0).Rows(0)("AngleFillerGap")})
         Assert.Equal("3", LastCall("p_obj_nesting_getbyid")("ProductionWorkStationID"))
+        Given("p_obj_nesting_update", T("Error", "Message", "Locked"))
+        Assert.ThrowsAny(Of Exception)(Sub() nesting.Update(Data(T("Nesting", "NestingID,SawBladeThick,GripEndZone,AngleFillerGap", 1, 9.0, 90.0, 9.0))))
+        Assert.Equal(2.0, CDbl(nesting.GetByID(1).Tables(0).Rows(0)("SawBladeThick")))
         nesting.Delete(CType(Data(T("Nesting", "NestingID", 1)), Object))
         Assert.Contains("<NestingID>1</NestingID>", LastCall("p_obj_contractnesting_deletebyid")("XML"))
     End Sub
@@ -188,6 +191,8 @@ Public Class NestingMiscTests
         Assert.Null(LastCall("p_rpt_stock")("p2"))
         Dim blank As Integer = report.Insert(Data(T("Report", "Name,StoredProcedure,File", "Layout only", "", DBNull.Value)))
         Assert.Empty(report.Execute(blank, Nothing).Tables("Results").Columns)
+        Dim silent As Integer = report.Insert(Data(T("Report", "Name,StoredProcedure,File", "Purge", "p_rpt_purge", DBNull.Value)))
+        Assert.Empty(report.Execute(silent, Nothing, False).Tables)
 
         Given("p_obj_report_parameter_get_list_values", T("Table", "Sql,Value", "SELECT Name FROM Grade", "S355"))
         Assert.Equal("S355", report.GetReportParameterQueryList(1, "SELECT Name FROM Grade", Nothing, Nothing).Rows(0)("Value"))
