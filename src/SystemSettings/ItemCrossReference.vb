@@ -71,6 +71,8 @@ Public Class ItemCrossReference
                 ' Every load failure, including a missing file, reaches the caller as this same
                 ' message.
                 Throw New Exception("Invalid file format")
+            Finally
+                If sReader IsNot Nothing Then sReader.Close()
             End Try
 
             Try
@@ -82,12 +84,12 @@ Public Class ItemCrossReference
                     If mSectionTypesToBeImported.Count = 0 OrElse _
                        (mSectionTypesToBeImported.Count > 0 AndAlso mSectionTypesToBeImported.Contains(nodeItemCrossRefObjects(intCurrentNode).Attributes("sectionTypeName").Value)) Then
                         ' These lines build a shallow copy of the ancestor path: the document's
-                        ' first node, then the first child at each of the next two levels. The one
-                        ' sectionType hangs under that copy, so the procedure always receives the
-                        ' same element nesting as the file.
-                        nodeBatch = docXML.ChildNodes(0).CloneNode(False)
-                        nodeBatch.AppendChild(docXML.ChildNodes(0).ChildNodes(0).CloneNode(False))
-                        nodeBatch.ChildNodes(0).AppendChild(docXML.ChildNodes(0).ChildNodes(0).ChildNodes(0).CloneNode(False))
+                        ' root element, then this sectionType's own ItemCrossReference and region.
+                        ' The one sectionType hangs under that copy, so the procedure always
+                        ' receives the same element nesting as the file.
+                        nodeBatch = docXML.DocumentElement.CloneNode(False)
+                        nodeBatch.AppendChild(nodeItemCrossRefObjects(intCurrentNode).ParentNode.ParentNode.CloneNode(False))
+                        nodeBatch.ChildNodes(0).AppendChild(nodeItemCrossRefObjects(intCurrentNode).ParentNode.CloneNode(False))
                         nodeBatch.ChildNodes(0).ChildNodes(0).AppendChild(nodeItemCrossRefObjects(intCurrentNode))
                         CrossRefXml = nodeBatch.OuterXml
                         If Not CrossRefXml = String.Empty Then

@@ -395,27 +395,26 @@ Public Class QuickBooksInterface
                             strSql &= "'" & Replace(dRow("ItemDescription") & "", "'", "''") & "',"
                         End If
 
-                        strSql &= dRow("Quantity") & ","
+                        strSql &= Convert.ToString(dRow("Quantity"), Globalization.CultureInfo.InvariantCulture) & ","
 
-                        ' Rate and value are rounded to two places. For example 12.5 becomes
-                        ' "12.50" and 3.456 becomes "3.46".
-                        strSql &= Format(dRow("Rate"), "0.00") & ","
-                        strSql &= Format(dRow("Value"), "0.00") & ","
+                        ' Rate and value are rounded to two places, with a decimal point whatever
+                        ' the culture. For example 12.5 becomes "12.50" and 3.456 becomes "3.46".
+                        strSql &= CDbl(dRow("Rate")).ToString("0.00", Globalization.CultureInfo.InvariantCulture) & ","
+                        strSql &= CDbl(dRow("Value")).ToString("0.00", Globalization.CultureInfo.InvariantCulture) & ","
 
-                        ' When a Contract is set, the job id is sent. Otherwise the customer id is
-                        ' sent if Customer is set, and failing that an empty quoted string.
-                        If Not IsNothing(m_dtDataToExport.Columns("Contract")) Then
-                            If Not IsDBNull(dRow("Contract")) Then
-                                strSql &= "'" & GetJobListID(dRow("Contract"), dRow("Customer")) & "',"
-                            ElseIf Not IsDBNull(dRow("Customer")) Then
-                                strSql &= "'" & GetCustomerListID(dRow("Customer")) & "',"
-                            Else
-                                strSql &= "'',"
-                            End If
+                        ' When a Contract is set, the job id is sent. Otherwise, or with no Contract
+                        ' column, the customer id is sent if Customer is set, and failing that an
+                        ' empty quoted string.
+                        If Not IsNothing(m_dtDataToExport.Columns("Contract")) AndAlso Not IsDBNull(dRow("Contract")) Then
+                            strSql &= "'" & GetJobListID(dRow("Contract"), dRow("Customer")) & "',"
+                        ElseIf Not IsDBNull(dRow("Customer")) Then
+                            strSql &= "'" & GetCustomerListID(dRow("Customer")) & "',"
+                        Else
+                            strSql &= "'',"
                         End If
 
                         strSql &= "'" & GetItemTaxCodeListID(dRow("TaxCode")) & "',"
-                        strSql &= dRow("ExchangeRate") & ","
+                        strSql &= Convert.ToString(dRow("ExchangeRate"), Globalization.CultureInfo.InvariantCulture) & ","
 
                         ' Every row but the last is sent with FQSaveToCache 1 and the last with 0,
                         ' so all the lines build one bill that is saved on the final insert. Any
@@ -447,18 +446,16 @@ Public Class QuickBooksInterface
                         strSql &= "ShipAddressAddr1,ShipAddressAddr2,ShipAddressAddr3,ShipAddressAddr4,ShipAddressPostalCode,PONumber,TermsRefListID,ShipDate,Memo,"
                         strSql &= "InvoiceLineItemRefListID,InvoiceLineTaxCodeRefListID,InvoiceLineDesc,InvoiceLineQuantity,InvoiceLineRate,InvoiceLineAmount,ExchangeRate,FQSaveToCache) VALUES(?,?,?,?,?,?,?,?,?,?,?,?,?,?,?,?,?,?,?,?,?,?,?,?,?,?)"
 
-                        If Not IsNothing(m_dtDataToExport.Columns("Contract")) Then
-                            ' The line is billed to the job when Contract is set, and to the plain
-                            ' customer otherwise.
-                            If Not IsDBNull(dRow("Contract")) Then
-                                odbCustomerParam = New Odbc.OdbcParameter("@Customer", GetJobListID(dRow("Contract"), dRow("Customer")))
-                            Else
-                                odbCustomerParam = New Odbc.OdbcParameter("@Customer", GetCustomerListID(dRow("Customer")))
-                            End If
+                        ' The line is billed to the job when Contract is set, and to the plain
+                        ' customer otherwise or when there is no Contract column.
+                        If Not IsNothing(m_dtDataToExport.Columns("Contract")) AndAlso Not IsDBNull(dRow("Contract")) Then
+                            odbCustomerParam = New Odbc.OdbcParameter("@Customer", GetJobListID(dRow("Contract"), dRow("Customer")))
+                        Else
+                            odbCustomerParam = New Odbc.OdbcParameter("@Customer", GetCustomerListID(dRow("Customer")))
                         End If
 
                         Dim odbARAccountParam As New Odbc.OdbcParameter("@ARAccountRefListID", GetAccountCodesListID(dRow("AccountCode")))
-                        Dim odbDateParam As New Odbc.OdbcParameter("@TxnDate", "{d'" & Format(Date.Parse(dRow("InvoiceDate")), "yyyy-MM-dd") & "'}")
+                        Dim odbDateParam As New Odbc.OdbcParameter("@TxnDate", Odbc.OdbcType.Date) With {.Value = Date.Parse(dRow("InvoiceDate"))}
                         Dim odbInvoiceNoParam As New Odbc.OdbcParameter("@RefNumber", dRow("Name"))
                         Dim odbAddr1Param As New Odbc.OdbcParameter("@BillAddressAddr1", dRow("CustomerBillingAddressLine1"))
                         Dim odbAddr2Param As New Odbc.OdbcParameter("@BillAddressAddr2", dRow("CustomerBillingAddressLine2"))
@@ -472,7 +469,7 @@ Public Class QuickBooksInterface
                         Dim odbDelvAddrPostCodeParam As New Odbc.OdbcParameter("@ShipAddressPostalCode", dRow("CustomerDeliveryAddressPostCode"))
                         Dim odbCustomerPORefParam As New Odbc.OdbcParameter("@PONumber", dRow("PONumber"))
                         Dim odbTermsParam As New Odbc.OdbcParameter("@TermsRefListID", GetPaymentTermsListID(dRow("PaymentTerms")))
-                        Dim odbPaymentDueByParam As New Odbc.OdbcParameter("@ShipDate", "{d'" & Format(Date.Parse(dRow("PaymentDueBy")), "yyyy-MM-dd") & "'}")
+                        Dim odbPaymentDueByParam As New Odbc.OdbcParameter("@ShipDate", Odbc.OdbcType.Date) With {.Value = Date.Parse(dRow("PaymentDueBy"))}
                         Dim odbMemoParam As New Odbc.OdbcParameter("@Memo", dRow("Notes"))
                         Dim odbInvoiceLineParam As New Odbc.OdbcParameter("@InvoiceLineItemRefListID", GetLineItemListID(dRow("LineType")))
                         Dim odbTaxCodeParam As New Odbc.OdbcParameter("@InvoiceLineTaxCodeRefListID", GetItemTaxCodeListID(dRow("TaxCode")))
@@ -484,8 +481,8 @@ Public Class QuickBooksInterface
                             odbItmDescParam = New Odbc.OdbcParameter("@InvoiceLineDesc", dRow("ItemName"))
                         End If
                         Dim odbItmQtyParam As New Odbc.OdbcParameter("@InvoiceLineQuantity", dRow("Quantity"))
-                        Dim odbRateParam As New Odbc.OdbcParameter("@InvoiceLineRate", Format(dRow("Rate"), "0.00"))
-                        Dim odbAmountParam As New Odbc.OdbcParameter("@InvoiceLineAmount", Format(dRow("Value"), "0.00"))
+                        Dim odbRateParam As New Odbc.OdbcParameter("@InvoiceLineRate", CDbl(dRow("Rate")).ToString("0.00", Globalization.CultureInfo.InvariantCulture))
+                        Dim odbAmountParam As New Odbc.OdbcParameter("@InvoiceLineAmount", CDbl(dRow("Value")).ToString("0.00", Globalization.CultureInfo.InvariantCulture))
                         odbExchangeRate = New Odbc.OdbcParameter("@ExchangeRate", dRow("ExchangeRate"))
 
 
@@ -530,9 +527,12 @@ Public Class QuickBooksInterface
                         Dim odbEmployeeParam As New Odbc.OdbcParameter("@EntityRefListID", GetEmployeeListID(drRow("FirstName"), drRow("LastName")))
                         ' Minutes are rounded to whole numbers, so 90.6 becomes "91".
                         Dim odbMinutesParam As New Odbc.OdbcParameter("@Minutes", Format(drRow("Minutes"), "0"))
-                        Dim odbTimeSheetDate As New Odbc.OdbcParameter("@Date", "{d'" & Format(Date.Parse(drRow("TimesheetDate")), "yyyy-MM-dd") & "'}")
+                        Dim odbTimeSheetDate As New Odbc.OdbcParameter("@Date", Odbc.OdbcType.Date) With {.Value = Date.Parse(drRow("TimesheetDate"))}
 
-                        If GetCustomerListID(drRow("Customer")) = String.Empty Then
+                        ' A row with no Contract goes to the customer. With one, the customer is
+                        ' checked first, so an unknown one is reported as such, and the time goes to
+                        ' the job.
+                        If IsDBNull(drRow("Contract")) OrElse GetCustomerListID(drRow("Customer")) = String.Empty Then
                             odbCustomerParam = New Odbc.OdbcParameter("@CustomerRefListID", GetCustomerListID(drRow("Customer")))
                         Else
                             odbCustomerParam = New Odbc.OdbcParameter("@CustomerRefListID", GetJobListID(drRow("Contract"), drRow("Customer")))

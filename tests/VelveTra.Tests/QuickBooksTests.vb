@@ -49,10 +49,21 @@ Public Class QuickBooksTests
 
     <Fact>
     Public Sub SYS22_PurchaseInvoiceLinesMakeOneBill()
-        Assert.NotNull(New QuickBooksInterface(Bills("4000"), 1))
+        Dim culture As Globalization.CultureInfo = Threading.Thread.CurrentThread.CurrentCulture
+        Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("de-DE")
+        Try
+            Assert.NotNull(New QuickBooksInterface(Bills("4000"), 1))
+        Finally
+            Threading.Thread.CurrentThread.CurrentCulture = culture
+        End Try
         Dim lines As DataRowCollection = Rows("SELECT VendorRefListID, TxnDate, RefNumber, Memo, ItemLineDesc, ItemLineCost, ItemLineCustomerRefListID, FQSaveToCache FROM BillItemLine ORDER BY FQSaveToCache DESC").Rows
         Assert.Equal({"V1", "2026-01-05", "PI-1", "O'Neil's order", "IPE200", "12.50", "J1", "1"}, lines(0).ItemArray.Select(Function(v) v.ToString()).ToArray())
         Assert.Equal({"3.46", "", "0"}, {lines(1)("ItemLineCost").ToString(), lines(1)("ItemLineCustomerRefListID").ToString(), lines(1)("FQSaveToCache").ToString()})
+        Exec("DELETE FROM BillItemLine")
+        Dim noContract As DataTable = Bills("4000")
+        noContract.Columns.Remove("Contract")
+        Assert.NotNull(New QuickBooksInterface(noContract, 1))
+        Assert.Equal({"C1", ""}, Rows("SELECT ItemLineCustomerRefListID FROM BillItemLine ORDER BY FQSaveToCache DESC").Rows.Cast(Of DataRow)().Select(Function(r) r(0).ToString()).ToArray())
     End Sub
 
     <Fact>
@@ -61,15 +72,20 @@ Public Class QuickBooksTests
                                      "CustomerDeliveryAddressLine1,CustomerDeliveryAddressLine2,CustomerDeliveryAddressLine3,CustomerDeliveryAddressLine4,CustomerDeliveryAddressPostCode,PONumber,PaymentTerms,PaymentDueBy,Notes,LineType,TaxCode,ItemName,ItemDescription,Quantity,Rate,Value,ExchangeRate",
                                      "Acme", DBNull.Value, "4000", "2026-03-01", "SI-9", "1 Mill Rd", "", "", "", "AB1", "Site", "", "", "", "AB2", "PO-77", "30 Days", "2026-03-31", "", "Materials:Steel", "S", DBNull.Value, "Beams", 4, 100.0, 400.0, 1.0)
         Assert.NotNull(New QuickBooksInterface(invoice, 2))
-        Dim line As DataRow = Rows("SELECT CustomerRefListID, RefNumber, PONumber, InvoiceLineDesc, InvoiceLineRate, FQSaveToCache FROM InvoiceLine").Rows.Cast(Of DataRow)().Single()
-        Assert.Equal({"C1", "SI-9", "PO-77", "Beams", "100.00", "0"}, line.ItemArray.Select(Function(v) v.ToString()).ToArray())
+        Dim line As DataRow = Rows("SELECT CustomerRefListID, RefNumber, PONumber, InvoiceLineDesc, InvoiceLineRate, FQSaveToCache, TxnDate, ShipDate FROM InvoiceLine").Rows.Cast(Of DataRow)().Single()
+        Assert.Equal({"C1", "SI-9", "PO-77", "Beams", "100.00", "0", "2026-03-01", "2026-03-31"}, line.ItemArray.Select(Function(v) v.ToString()).ToArray())
+        invoice.Columns.Remove("Contract")
+        Assert.NotNull(New QuickBooksInterface(invoice, 2))
+        Assert.Equal(2, Rows("SELECT * FROM InvoiceLine WHERE CustomerRefListID = 'C1'").Rows.Count)
     End Sub
 
     <Fact>
     Public Sub SYS22_TimesheetsAreWrittenToTheJob()
-        Assert.NotNull(New QuickBooksInterface(T("Time", "FirstName,LastName,Minutes,TimesheetDate,Customer,Contract,Service,ServiceType", "Ann", "Lee", 90.6, "2026-03-02", "Acme", "Hall A", "Welding", "Shop"), 3))
-        Dim entry As DataRow = Rows("SELECT EntityRefListID, DurationMinutes, CustomerRefListID, ItemServiceRefListID, PayrollItemWageRefListID FROM TimeTracking").Rows.Cast(Of DataRow)().Single()
-        Assert.Equal({"E1", "91", "J1", "S1", "P1"}, entry.ItemArray.Select(Function(v) v.ToString()).ToArray())
+        Assert.NotNull(New QuickBooksInterface(T("Time", "FirstName,LastName,Minutes,TimesheetDate,Customer,Contract,Service,ServiceType", "Ann", "Lee", 90.6, "2026-03-02", "Acme", "Hall A", "Welding", "Shop",
+                                                 "Ann", "Lee", 30, "2026-03-03", "Acme", DBNull.Value, "Welding", "Shop"), 3))
+        Dim entries As DataRowCollection = Rows("SELECT EntityRefListID, DurationMinutes, CustomerRefListID, ItemServiceRefListID, PayrollItemWageRefListID, TxnDate FROM TimeTracking ORDER BY TxnDate").Rows
+        Assert.Equal({"E1", "91", "J1", "S1", "P1", "2026-03-02"}, entries(0).ItemArray.Select(Function(v) v.ToString()).ToArray())
+        Assert.Equal({"C1", "2026-03-03"}, {entries(1)("CustomerRefListID").ToString(), entries(1)("TxnDate").ToString()})
     End Sub
 
     <Fact>

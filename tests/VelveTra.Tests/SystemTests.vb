@@ -105,14 +105,13 @@ Public Class SystemTests
     <Fact>
     Public Sub SYS06_CrossReferencesOfChosenSectionTypesAreImported()
         Dim file As String = Path.GetTempFileName()
-        IO.File.WriteAllText(file, "<ItemCrossReference><region name=""UK""><sectionType sectionTypeName=""UB""><item ref=""UB1""/></sectionType><sectionType sectionTypeName=""UC""><item ref=""UC1""/></sectionType></region></ItemCrossReference>")
+        IO.File.WriteAllText(file, "<?xml version=""1.0""?><root><ItemCrossReference><region name=""UK""><sectionType sectionTypeName=""UB""><item ref=""UB1""/></sectionType></region>" &
+                                   "<region name=""US""><sectionType sectionTypeName=""UC""><item ref=""UC1""/></sectionType></region></ItemCrossReference></root>")
         Dim crossReference As New ItemCrossReference(User, Url)
         crossReference.SectionTypesToBeImported.Add("UC")
         Assert.True(crossReference.Import(file))
         Dim sent As String = CallsTo("p_obj_itemcrossreference_import").Single()("XML")
-        Assert.StartsWith("<Import><ItemCrossReference><region name=""UK"">", sent)
-        Assert.Contains("UC1", sent)
-        Assert.DoesNotContain("UB1", sent)
+        Assert.Equal("<Import><root><ItemCrossReference><region name=""US""><sectionType sectionTypeName=""UC""><item ref=""UC1"" /></sectionType></region></ItemCrossReference></root></Import>", sent)
     End Sub
 
     <Fact>
