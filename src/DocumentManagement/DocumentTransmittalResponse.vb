@@ -49,8 +49,10 @@ Public Class DocumentTransmittalResponse
         If StoredProcGetByID = "" Then
             Throw New Exception("This object does not support GetByID functionality")
         Else
+            ' As in the base GetByID, the lookup runs as strRunAsUser when one is given.
+            If strRunAsUser = "" Then strRunAsUser = UserName
             objDatabase = New VelveTra.Support.Database(StoredProcGetByID, ConnectString, True)
-            objDatabase.Add("@username", UserName)
+            objDatabase.Add("@username", strRunAsUser)
             objDatabase.Add("@id", tintEntityID)
             ' This parameter is the reason for the override: every lookup is scoped by the
             ' transmittal given to the constructor.
