@@ -150,7 +150,7 @@ Namespace Base
             ConnectString = tstrConnectString
         End Sub
 
-#Region " CRUED Functions "
+#Region " CRUD Functions "
 
         Public Overridable Function Insert(ByVal tobjDataSet As DataSet) As Integer
             Dim objConnection As Support.Database
@@ -305,15 +305,13 @@ Namespace Base
             Dim IBatchRecordCount As Integer
             Dim ITotalRecord As Integer
             Dim IRecordImported As Integer
-            Dim IDisplicateRecords As Integer
+            Dim IDuplicateRecords As Integer
             Dim IErrorRecords As Integer
 
             Dim lsdbObject As Database
             Dim lstrKey As String
             Dim lobjValue As Object
 
-            Dim RootElement As XmlElement
-            Dim ImportNode As XmlNode
             Dim childList As XmlNodeList
             Dim lDataSet As DataSet
             Dim lXMLWriter As StreamWriter
@@ -323,12 +321,12 @@ Namespace Base
 
 
             Dim strXMLData As String
-            Dim lstrAdminTemplatesFolderPath As String
-            Dim lstrDispliateFileName As String
+            Dim lstrLogFolderPath As String
+            Dim lstrDuplicateFileName As String
             Dim lstrErrorFileName As String
 
             Dim ErrorsXML As String = String.Empty
-            Dim DisplicateXML As String = String.Empty
+            Dim DuplicateXML As String = String.Empty
 
             If StoredProcImport = "" Then
                 Throw New Exception("This object does not support Import functionality")
@@ -353,7 +351,7 @@ Namespace Base
 
             ITotalRecord = 0
             IErrorRecords = 0
-            IDisplicateRecords = 0
+            IDuplicateRecords = 0
             IRecordImported = 0
 
             If Directory.Exists(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData) + "\Lorvivia-CDBDF0B5-120E-4D59-9EFD-C681F469ABD3\DataportLog\") = False Then
@@ -363,10 +361,10 @@ Namespace Base
             ' The log folder sits under the current user's local application data, and its file
             ' names follow the pattern Import_<TableAlias1>_Errors.xml and
             ' Import_<TableAlias1>_Duplicates.xml.
-            lstrAdminTemplatesFolderPath = Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData) + "\Lorvivia-CDBDF0B5-120E-4D59-9EFD-C681F469ABD3\DataportLog\"
+            lstrLogFolderPath = Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData) + "\Lorvivia-CDBDF0B5-120E-4D59-9EFD-C681F469ABD3\DataportLog\"
 
-            lstrErrorFileName = lstrAdminTemplatesFolderPath & "Import_" & TableAlias1 & "_Errors.xml"
-            lstrDispliateFileName = lstrAdminTemplatesFolderPath & "Import_" & TableAlias1 & "_Duplicates.xml"
+            lstrErrorFileName = lstrLogFolderPath & "Import_" & TableAlias1 & "_Errors.xml"
+            lstrDuplicateFileName = lstrLogFolderPath & "Import_" & TableAlias1 & "_Duplicates.xml"
 
             Try
                 ' The "//" path matches TableAlias1 elements at any depth, in document order, so
@@ -399,7 +397,6 @@ Namespace Base
 
                     If Not tarrParameters Is Nothing Then
                         For i As Integer = 0 To tarrParameters.Length - 1
-                            lobjValue = Nothing
                             ' Extra parameters are numbered from 1 here, so tarrParameters(0) is
                             ' sent as @p1.
                             lstrKey = "@p" & i + 1
@@ -431,7 +428,7 @@ Namespace Base
                                 ' IIndex here is the number of records sent so far, which is the
                                 ' 1-based position of the last record in the batch. The same value
                                 ' is passed to the error and duplicate events.
-                                RaiseEvent ImportXMLEventNotification(ITotalRecord, IIndex, IDisplicateRecords, IErrorRecords)
+                                RaiseEvent ImportXMLEventNotification(ITotalRecord, IIndex, IDuplicateRecords, IErrorRecords)
                             Case 1
                                 RaiseEvent ImportXMLEventErrorNotification(IIndex, CType(lDataSet.Tables(0).Rows(0)(1), String))
                                 IErrorRecords = IErrorRecords + 1
@@ -441,15 +438,15 @@ Namespace Base
                                 ErrorsXML = ErrorsXML & strXMLData
                             Case 2
                                 RaiseEvent ImportXMLEventDuplicateNotification(IIndex)
-                                IDisplicateRecords = IDisplicateRecords + 1
-                                DisplicateXML = DisplicateXML & strXMLData
+                                IDuplicateRecords = IDuplicateRecords + 1
+                                DuplicateXML = DuplicateXML & strXMLData
 
                             Case 3 'When Iracle Update Statement fails
                                 RaiseEvent ImportXMLEventErrorNotification(IIndex, CType(lDataSet.Tables(0).Rows(0)(1), String))
                                 IErrorRecords = IErrorRecords + 1
                                 ErrorsXML = ErrorsXML & strXMLData
                         End Select
-                        RaiseEvent ImportXMLEventNotification(ITotalRecord, IIndex, IDisplicateRecords, IErrorRecords)
+                        RaiseEvent ImportXMLEventNotification(ITotalRecord, IIndex, IDuplicateRecords, IErrorRecords)
                     End If
                     lDataSet = Nothing
                 End While
@@ -461,9 +458,7 @@ Namespace Base
                 ' caller gets no exception for it.
                 MsgBox(ex.Message)
             Finally
-                RootElement = Nothing
                 childList = Nothing
-                ImportNode = Nothing
 
                 ' The logs are written in Finally, so a run stopped by an exception still saves
                 ' the batches rejected up to that point. Each file is overwritten, and it is only
@@ -475,9 +470,9 @@ Namespace Base
                     lXMLWriter.Close()
                 End If
 
-                If (Not DisplicateXML = String.Empty) Then
-                    lXMLWriter = New StreamWriter(lstrDispliateFileName)
-                    lXMLWriter.Write("<" & "Duplicates>" & DisplicateXML & "</Duplicates>")
+                If (Not DuplicateXML = String.Empty) Then
+                    lXMLWriter = New StreamWriter(lstrDuplicateFileName)
+                    lXMLWriter.Write("<" & "Duplicates>" & DuplicateXML & "</Duplicates>")
                     lXMLWriter.Close()
                 End If
                 lXMLWriter = Nothing
@@ -763,7 +758,6 @@ Namespace Base
         ''' as text.
         ''' </summary>
         Public Overridable Sub UpdateUserFields(ByVal objDataSet As DataSet)
-            Dim i As Integer = 1
             Dim DBObject As Database
             Dim i_Dataset As New DataSet
             Dim i_DataRow As DataRow
@@ -816,7 +810,6 @@ Namespace Base
 
             Else
                 lDExistingRow = lDSet.Tables(0).Rows(0)
-                lintColumnLoop = 1
 
                 For lintColumnLoop = 1 To 22
                     ' Only active slots are returned, in the order String, Float, DateTime, Bool.
@@ -826,7 +819,7 @@ Namespace Base
                         lDRow("Label") = lDExistingRow("String" & lintColumnLoop & "Label")
                         lDRow("Value") = lDExistingRow("String" & lintColumnLoop)
                         lDRow("ColumnName") = "String" & lintColumnLoop
-                        lDRow("DataType") = 1
+                        lDRow("DataType") = CType(Helpers.DataTypeEnum.String, Integer)
                         lDRow("Mandatory") = lDExistingRow("String" & lintColumnLoop & "Mandatory")
                         lDTable.Rows.Add(lDRow)
                     End If
@@ -840,7 +833,7 @@ Namespace Base
                         lDRow("Label") = lDExistingRow("Float" & lintColumnLoop & "Label")
                         lDRow("Value") = lDExistingRow("Float" & lintColumnLoop)
                         lDRow("ColumnName") = "Float" & lintColumnLoop
-                        lDRow("DataType") = 2
+                        lDRow("DataType") = CType(Helpers.DataTypeEnum.Numeric, Integer)
                         lDRow("Mandatory") = lDExistingRow("Float" & lintColumnLoop & "Mandatory")
 
                         lDTable.Rows.Add(lDRow)
@@ -856,7 +849,7 @@ Namespace Base
                         lDRow("Label") = lDExistingRow("DateTime" & lintColumnLoop & "Label")
                         lDRow("Value") = lDExistingRow("DateTime" & lintColumnLoop)
                         lDRow("ColumnName") = "DateTime" & lintColumnLoop
-                        lDRow("DataType") = 3
+                        lDRow("DataType") = CType(Helpers.DataTypeEnum.Date, Integer)
                         lDRow("Mandatory") = lDExistingRow("DateTime" & lintColumnLoop & "Mandatory")
                         lDTable.Rows.Add(lDRow)
                     End If
@@ -870,7 +863,7 @@ Namespace Base
                         lDRow("Label") = lDExistingRow("Bool" & lintColumnLoop & "Label")
                         lDRow("Value") = lDExistingRow("Bool" & lintColumnLoop)
                         lDRow("ColumnName") = "Bool" & lintColumnLoop
-                        lDRow("DataType") = 4
+                        lDRow("DataType") = CType(Helpers.DataTypeEnum.Boolean, Integer)
                         lDRow("Mandatory") = lDExistingRow("Bool" & lintColumnLoop & "Mandatory")
                         lDTable.Rows.Add(lDRow)
                     End If
@@ -909,7 +902,6 @@ Namespace Base
 
             Else
                 lDExistingRow = lDSet.Tables(0).Rows(0)
-                lintColumnLoop = 1
 
                 For lintColumnLoop = 1 To 22
                     If Not IsNullOrFalse(lDExistingRow("String" & lintColumnLoop & "Active")) Then
@@ -917,7 +909,7 @@ Namespace Base
                         lDRow("Label") = lDExistingRow("String" & lintColumnLoop & "Label")
                         lDRow("Value") = lDExistingRow("String" & lintColumnLoop)
                         lDRow("ColumnName") = "String" & lintColumnLoop
-                        lDRow("DataType") = 1
+                        lDRow("DataType") = CType(Helpers.DataTypeEnum.String, Integer)
                         lDRow("Mandatory") = lDExistingRow("String" & lintColumnLoop & "Mandatory")
                         lDTable.Rows.Add(lDRow)
                     End If
@@ -931,7 +923,7 @@ Namespace Base
                         lDRow("Label") = lDExistingRow("Float" & lintColumnLoop & "Label")
                         lDRow("Value") = lDExistingRow("Float" & lintColumnLoop)
                         lDRow("ColumnName") = "Float" & lintColumnLoop
-                        lDRow("DataType") = 2
+                        lDRow("DataType") = CType(Helpers.DataTypeEnum.Numeric, Integer)
                         lDRow("Mandatory") = lDExistingRow("Float" & lintColumnLoop & "Mandatory")
 
                         lDTable.Rows.Add(lDRow)
@@ -947,7 +939,7 @@ Namespace Base
                         lDRow("Label") = lDExistingRow("DateTime" & lintColumnLoop & "Label")
                         lDRow("Value") = lDExistingRow("DateTime" & lintColumnLoop)
                         lDRow("ColumnName") = "DateTime" & lintColumnLoop
-                        lDRow("DataType") = 3
+                        lDRow("DataType") = CType(Helpers.DataTypeEnum.Date, Integer)
                         lDRow("Mandatory") = lDExistingRow("DateTime" & lintColumnLoop & "Mandatory")
                         lDTable.Rows.Add(lDRow)
                     End If
@@ -961,7 +953,7 @@ Namespace Base
                         lDRow("Label") = lDExistingRow("Bool" & lintColumnLoop & "Label")
                         lDRow("Value") = lDExistingRow("Bool" & lintColumnLoop)
                         lDRow("ColumnName") = "Bool" & lintColumnLoop
-                        lDRow("DataType") = 4
+                        lDRow("DataType") = CType(Helpers.DataTypeEnum.Boolean, Integer)
                         lDRow("Mandatory") = lDExistingRow("Bool" & lintColumnLoop & "Mandatory")
                         lDTable.Rows.Add(lDRow)
                     End If

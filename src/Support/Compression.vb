@@ -17,7 +17,7 @@ Public Class Compression
 
     ''' <summary>
     ''' Output is raw deflate with no gzip header. Read it with the DeCompress functions in this
-    ''' class, not DocumentCompression.DecompressStream.
+    ''' class, not DocumentCompresssion.DecompressStream.
     ''' </summary>
     Public Shared Function Compress(ByVal pstrXML As String) As Byte()
         Dim l_arrXML() As Byte = UTF8Encoding.UTF8.GetBytes(pstrXML)

@@ -156,7 +156,7 @@ Namespace Support
                             ' database. The master database is checked so the message can tell a
                             ' missing database from a login failure.
                             If ex.Number = 4060 Then
-                                If Not DatabaseExsists(tstrConnectString) Then
+                                If Not DatabaseExists(tstrConnectString) Then
                                     Throw New Exception("Cannot open the database.  Database does not exist.")
                                 Else
                                     Throw New Exception("Cannot open the database.  Login fails.")
@@ -701,15 +701,13 @@ Namespace Support
             Catch ex As SoapException
                 'Have to do this to pass the SQL error back to the user.
                 'A windows update changed the order of error messages, as a result SqlException was not in message
-                Dim arrTempData As String() = ex.Message.Split(CType("¦", Char))
+                Dim arrTempData As String() = ex.Message.Split("¦"c)
 
                 If arrTempData.Length = 1 Then
                     'SqlException text not found
                     [Global].Log(ex.Message, "Database.Execute()")
                     Throw ex
                 Else
-                    Dim intcode As String = arrTempData(1)
-                    Dim strSource As String = arrTempData(2)
                     Dim strExMessage As String = arrTempData(3)
                     ' Only the fourth field becomes the new message. The SoapException is kept as
                     ' the inner exception.
@@ -749,14 +747,14 @@ Namespace Support
 
         ''' -----------------------------------------------------------------------------
         ''' <summary>
-        ''' Performs the underyling database call.
+        ''' Performs the underlying database call.
         ''' </summary>
         ''' <param name="aobjOutputStream">Specifies the output stream.</param>
         ''' -----------------------------------------------------------------------------
         Public Sub Execute(ByRef aobjOutputStream As Stream)
             Dim objDataReader As SqlDataReader = Nothing
-            Dim lngFromIndex As Integer
-            Dim lngBytesRead As Integer
+            Dim intFromIndex As Integer
+            Dim intBytesRead As Integer
             ' VB array bounds are inclusive, so this buffer has 513 bytes. Only the first 512 are
             ' filled.
             Dim bytDownloadBuffer(512) As Byte
@@ -767,17 +765,17 @@ Namespace Support
 
                 ' Read the rows from the reader and place them onto the Stream.
                 Do While objDataReader.Read
-                    lngFromIndex = 0
+                    intFromIndex = 0
                     ' GetBytes returns 0 once the offset passes the end of the value. A 1300-byte
                     ' value is written as 512, 512 and 276 bytes.
-                    lngBytesRead = CType(objDataReader.GetBytes(0, lngFromIndex, bytDownloadBuffer, 0, 512), Integer)
+                    intBytesRead = CType(objDataReader.GetBytes(0, intFromIndex, bytDownloadBuffer, 0, 512), Integer)
 
-                    Do While lngBytesRead > 0
-                        aobjOutputStream.Write(bytDownloadBuffer, 0, lngBytesRead)
+                    Do While intBytesRead > 0
+                        aobjOutputStream.Write(bytDownloadBuffer, 0, intBytesRead)
                         ' The offset always moves by 512, which is correct because only the last
                         ' chunk of a value can be shorter.
-                        lngFromIndex = lngFromIndex + 512
-                        lngBytesRead = CType(objDataReader.GetBytes(0, lngFromIndex, bytDownloadBuffer, 0, 512), Integer)
+                        intFromIndex = intFromIndex + 512
+                        intBytesRead = CType(objDataReader.GetBytes(0, intFromIndex, bytDownloadBuffer, 0, 512), Integer)
                     Loop
                 Loop
 
@@ -796,14 +794,14 @@ Namespace Support
 
         ''' -----------------------------------------------------------------------------
         ''' <summary>
-        ''' Performs the underyling database call.
+        ''' Performs the underlying database call.
         ''' </summary>
         ''' -----------------------------------------------------------------------------
         Public Function Execute() As Byte()
             Dim objDataReader As SqlDataReader = Nothing
             Dim objStreamOut As New MemoryStream()
-            Dim lngFromIndex As Integer
-            Dim lngBytesRead As Integer
+            Dim intFromIndex As Integer
+            Dim intBytesRead As Integer
             Dim bytDownloadBuffer(512) As Byte
 
             Try
@@ -813,13 +811,13 @@ Namespace Support
 
                 ' Read the rows from the reader and place them onto the Stream.
                 Do While objDataReader.Read
-                    lngFromIndex = 0
-                    lngBytesRead = CType(objDataReader.GetBytes(0, lngFromIndex, bytDownloadBuffer, 0, 512), Integer)
+                    intFromIndex = 0
+                    intBytesRead = CType(objDataReader.GetBytes(0, intFromIndex, bytDownloadBuffer, 0, 512), Integer)
 
-                    Do While lngBytesRead > 0
-                        objStreamOut.Write(bytDownloadBuffer, 0, lngBytesRead)
-                        lngFromIndex = lngFromIndex + 512
-                        lngBytesRead = CType(objDataReader.GetBytes(0, lngFromIndex, bytDownloadBuffer, 0, 512), Integer)
+                    Do While intBytesRead > 0
+                        objStreamOut.Write(bytDownloadBuffer, 0, intBytesRead)
+                        intFromIndex = intFromIndex + 512
+                        intBytesRead = CType(objDataReader.GetBytes(0, intFromIndex, bytDownloadBuffer, 0, 512), Integer)
                     Loop
                 Loop
 
@@ -838,7 +836,7 @@ Namespace Support
             End Try
         End Function
 
-        Private Sub AddXmlParameter(ByVal tstrName As String, ByVal tstrValue As String, ByVal tsrtType As String)
+        Private Sub AddXmlParameter(ByVal tstrName As String, ByVal tstrValue As String, ByVal tstrType As String)
             ' XmlDocument escapes attribute values, so names and values may contain quotes, < or
             ' &.
             oElement = oXML.CreateElement("Parameter")
@@ -846,7 +844,7 @@ Namespace Support
             oAttribute.Value = tstrName
             oElement.Attributes.Append(oAttribute)
             oAttribute = oXML.CreateAttribute("Type")
-            oAttribute.Value = tsrtType
+            oAttribute.Value = tstrType
             oElement.Attributes.Append(oAttribute)
             oAttribute = oXML.CreateAttribute("Value")
             oAttribute.Value = tstrValue
@@ -870,7 +868,7 @@ Namespace Support
             Return pConnectionString.Substring(intPosStart, intLength)
         End Function
 
-        Private Function DatabaseExsists(ByVal pConnectionString As String) As Boolean
+        Private Function DatabaseExists(ByVal pConnectionString As String) As Boolean
 
             Dim pSqlConnection As New System.Data.SqlClient.SqlConnection()
             Dim objDataAdapter As SqlDataAdapter
@@ -974,8 +972,7 @@ Namespace Support
 
         Private Function ValidateCertificate(ByVal sender As Object, ByVal certificate As X509Certificate, ByVal chain As X509Chain, ByVal sslPolicyErrors As SslPolicyErrors) As Boolean
             ' A certificate is accepted only when SslPolicyErrors is None.
-            Dim blnResponse As Boolean = (sslPolicyErrors = SslPolicyErrors.None)
-            Return blnResponse
+            Return (sslPolicyErrors = SslPolicyErrors.None)
         End Function
 
     End Class

@@ -18,7 +18,7 @@ Public Class DocumentCompresssion
 
         Try
             ' Stays empty if the temporary file is not there after writing.
-            Dim RecivedByte As Byte() = New Byte(-1) {}
+            Dim ReceivedBytes As Byte() = New Byte(-1) {}
             'create a DirectorySecurity object that is
             'used to grant permissions when the product is used
             Try
@@ -53,7 +53,7 @@ Public Class DocumentCompresssion
             ' before it is read.
             If File.Exists(TempStream) = True Then
                 'read the bytes of file
-                RecivedByte = File.ReadAllBytes(TempStream)
+                ReceivedBytes = File.ReadAllBytes(TempStream)
             End If
 
             System.GC.Collect()
@@ -76,7 +76,7 @@ Public Class DocumentCompresssion
                 Debug.Write(ex.Message)
             End Try
 
-            Return RecivedByte
+            Return ReceivedBytes
 
         Catch ex As Exception
             Throw ex
@@ -128,7 +128,7 @@ Public Class DocumentCompresssion
         Dim TempStream As String = AppPath + "tempstream_data.bin"
 
         Try
-            Dim RecivedByte As Byte() = New Byte(-1) {}
+            Dim ReceivedBytes As Byte() = New Byte(-1) {}
 
             'create a DirectorySecurity object that is
 
@@ -163,7 +163,7 @@ Public Class DocumentCompresssion
             ' The file is complete only here, after all three streams are closed.
             If File.Exists(TempStream) = True Then
                 'read the bytes of file
-                RecivedByte = File.ReadAllBytes(TempStream)
+                ReceivedBytes = File.ReadAllBytes(TempStream)
 
             End If
             Try
@@ -180,7 +180,7 @@ Public Class DocumentCompresssion
                 End Try
                 Debug.Write(ex.Message)
             End Try
-            Return RecivedByte
+            Return ReceivedBytes
         Catch ex2 As Exception
             Throw ex2
         Finally

@@ -30,19 +30,18 @@ Public Class SystemNotifcationSettings
     ''' </summary>
     Public Sub EnableNotification(ByRef SystemObjectID As Integer, EvenType As NotficationEventType)
         Dim Insert As Boolean = False
-        Dim Update As Int32 = 0
-        Dim Delete As Int32 = 0
+        Dim Update As Boolean = False
+        Dim Delete As Boolean = False
         Select Case EvenType
             Case NotficationEventType.Delete
-                ' -1 is the Integer value of True, so the nonzero tests below treat it as set.
-                Delete = -1
+                Delete = True
             Case NotficationEventType.Update
-                Update = -1
+                Update = True
             Case NotficationEventType.Insert
                 Insert = True
             Case NotficationEventType.All
-                Delete = -1
-                Update = -1
+                Delete = True
+                Update = True
                 Insert = True
         End Select
 
@@ -63,18 +62,18 @@ Public Class SystemNotifcationSettings
     ''' </summary>
     Public Sub DisableNotification(ByRef SystemObjectID As Integer, EvenType As NotficationEventType)
         Dim Insert As Boolean = False
-        Dim Update As Int32 = 0
-        Dim Delete As Int32 = 0
+        Dim Update As Boolean = False
+        Dim Delete As Boolean = False
         Select Case EvenType
             Case NotficationEventType.Delete
-                Delete = -1
+                Delete = True
             Case NotficationEventType.Update
-                Update = -1
+                Update = True
             Case NotficationEventType.Insert
                 Insert = True
             Case NotficationEventType.All
-                Delete = -1
-                Update = -1
+                Delete = True
+                Update = True
                 Insert = True
         End Select
 
@@ -106,8 +105,7 @@ Public Class SystemNotifcationSettings
     Public Function GetNotificationSettings() As DataSet
         Dim lobjDB As New Support.Database("p_obj_systemobject_notification_settings_search", Me.ConnectString, True)
         lobjDB.Add("@username", Me.UserName)
-        Dim ds As DataSet = CType(lobjDB.Execute(Support.Database.ResultType.DataSet, False, True), DataSet)
-        Return ds
+        Return lobjDB.Execute(Support.Database.ResultType.DataSet, False, True)
     End Function
 End Class
 End Namespace
