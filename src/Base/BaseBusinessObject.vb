@@ -302,7 +302,6 @@ Namespace Base
             Dim lblnReturnValue As Boolean = False
             Dim IIndex As Integer = 0
             Dim IBatchingIndex As Integer
-            Dim IBatchRecordCount As Integer
             Dim ITotalRecord As Integer
             Dim IRecordImported As Integer
             Dim IDuplicateRecords As Integer
