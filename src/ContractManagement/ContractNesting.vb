@@ -2,7 +2,6 @@ Option Explicit On
 Option Strict Off
 
 Imports VelveTra.Support.Database
-Imports VelveTra.AceUDT.FieldProperties
 Imports System.Xml
 Imports VelveTra.ContractManagement
 
@@ -104,7 +103,7 @@ Namespace ContractManagement
 
                 hypotenuse = fittingCropWidth * DecTan(leftAngleFirstMethod)
 
-                CalculateHaunchWidth = CDbl(Math.Ceiling((firstMethodWidth) + (firstMethodHeight * 2) + hypotenuse))
+                CalculateHaunchWidth = Math.Ceiling((firstMethodWidth) + (firstMethodHeight * 2) + hypotenuse)
             Catch ex As System.Exception
                 ' Any exception falls back to the plain fitting length.
                 CalculateHaunchWidth = pFittingLength
@@ -310,7 +309,7 @@ Namespace ContractManagement
             Dim sValues() As String
             Dim oResultDataSet As DataSet
 
-            Dim dtRollingRefs As DataSet
+            Dim dsRollingRefs As DataSet
             Dim drSourceItems() As DataRow
 
             'Add Inventory Locations dataset
@@ -341,23 +340,23 @@ Namespace ContractManagement
                 lStockID = CInt(oResultDataSet.Tables("CoveredAvailableLength").Compute("Max(StockID)", "")) + 1
             End If
 
-            For Each drAvailingLength As DataRow In oResultDataSet.Tables("CoveredAvailableLength").Rows
-                drSourceItems = oResultDataSet.Tables("GroupedCoveredAvailableLength").Select("LinkID=" & drAvailingLength!LinkID.ToString)
+            For Each drAvailableLength As DataRow In oResultDataSet.Tables("CoveredAvailableLength").Rows
+                drSourceItems = oResultDataSet.Tables("GroupedCoveredAvailableLength").Select("LinkID=" & drAvailableLength!LinkID.ToString)
                 ' Accept is copied only when exactly one grouped row has this LinkID. With no
                 ' match or several matches, the row keeps its own Accept value.
                 If drSourceItems.Count = 1 Then
-                    drAvailingLength.Item("Accept") = CBool(drSourceItems(0).Item("Accept"))
+                    drAvailableLength.Item("Accept") = CBool(drSourceItems(0).Item("Accept"))
                 End If
                 ' Marks are matched on the length row's current StockID, so they must be
                 ' renumbered before the length row's own StockID changes on the next step.
                 ' Reversing the order would match no marks.
-                For Each drMark As DataRow In oResultDataSet.Tables("CoveredMarkItem").Select("ItemID=" & drAvailingLength("ItemID").ToString & " And StockID=" & drAvailingLength("StockID").ToString & " And AvailableLengthsID=" & drAvailingLength("AvailableLengthsID").ToString)
+                For Each drMark As DataRow In oResultDataSet.Tables("CoveredMarkItem").Select("ItemID=" & drAvailableLength("ItemID").ToString & " And StockID=" & drAvailableLength("StockID").ToString & " And AvailableLengthsID=" & drAvailableLength("AvailableLengthsID").ToString)
                     drMark.Item("StockID") = lStockID
                 Next
-                drAvailingLength.Item("StockID") = lStockID
+                drAvailableLength.Item("StockID") = lStockID
                 lStockID += 1
                 ' The saved unit price is always the supplier price.
-                drAvailingLength.Item("UnitPrice") = drAvailingLength.Item("SupplierUnitPrice")
+                drAvailableLength.Item("UnitPrice") = drAvailableLength.Item("SupplierUnitPrice")
             Next
 
 
@@ -547,9 +546,9 @@ Namespace ContractManagement
             ' Only MaterialSource 2 needs the RollingReferences table. It is serialised whole into
             ' one cell of the options row.
             If MaterialSource = 2 Then
-                dtRollingRefs = New DataSet
-                dtRollingRefs.Tables.Add(oResultDataSet.Tables("RollingReferences").Copy)
-                oResultDataSet.Tables("NestingOptions").Rows(0).Item("RollingReferences") = dtRollingRefs.GetXml()
+                dsRollingRefs = New DataSet
+                dsRollingRefs.Tables.Add(oResultDataSet.Tables("RollingReferences").Copy)
+                oResultDataSet.Tables("NestingOptions").Rows(0).Item("RollingReferences") = dsRollingRefs.GetXml()
             End If
 
             'Add required items dataset
@@ -632,7 +631,6 @@ Namespace ContractManagement
 
         Function GetNestedShapeData(ByVal NestedShapeIDs As DataSet) As DataSet
             Dim oDatabase As Support.Database
-            Dim oReturnDS As DataSet
             ' Renames the caller's dataset and first table in place. GetXml uses these as the root
             ' and row element names, so the procedure sees NewDataSet/NestingResultItemDesign.
             NestedShapeIDs.DataSetName = "NewDataSet"
@@ -641,8 +639,7 @@ Namespace ContractManagement
             oDatabase = New Support.Database("p_obj_nesting_getshapedata", ConnectString, True)
             oDatabase.Add("@username", UserName)
             oDatabase.Add("@XML", NestedShapeIDs.GetXml)
-            oReturnDS = CType(oDatabase.Execute(ResultType.DataSet, False, True), DataSet)
-            Return oReturnDS
+            Return CType(oDatabase.Execute(ResultType.DataSet, False, True), DataSet)
         End Function
 
     End Class

@@ -46,7 +46,7 @@ Namespace ContractManagement
             Dim objNewDataSet As DataSet
             Dim CompareField As String = ""
             Dim MarkItemExists As Boolean
-            Dim sourceItemsInitialCheck As Boolean
+            Dim SequenceIDExists As Boolean
             Dim PartMarkExists As Boolean
             Dim CuttingPlanExists As Boolean
             Dim ItemReservationIDExists As Boolean
@@ -57,7 +57,7 @@ Namespace ContractManagement
             objNewDataSet = SourceItems.Copy()
 
             PartMarkExists = SourceItems.Tables(0).Columns.Contains("ContractMarkPhaseLotItemID")
-            sourceItemsInitialCheck = SourceItems.Tables(0).Columns.Contains("SequenceID")
+            SequenceIDExists = SourceItems.Tables(0).Columns.Contains("SequenceID")
             CuttingPlanExists = SourceItems.Tables(0).Columns.Contains("CuttingPlanID")
             MarkItemExists = SourceItems.Tables(0).Columns.Contains("MarkItemID")
             ItemReservationIDExists = SourceItems.Tables(0).Columns.Contains("ItemReservationID")
@@ -74,7 +74,7 @@ Namespace ContractManagement
                         CompareField = "ContractMarkPhaseLotItemID"
                     End If
                 End If
-                If (sourceItemsInitialCheck AndAlso CompareField = "") Then
+                If (SequenceIDExists AndAlso CompareField = "") Then
                     If (Not IsDBNull(SourceItems.Tables(0).Rows(0)("SequenceID"))) Then
                         CompareField = "SequenceID"
                     End If

@@ -72,7 +72,7 @@ Namespace ContractManagement.Customer
 
             Dim objDataSet As DataSet
             Dim objDataSetFacilities As DataSet
-            Dim objFacilitieTable As DataTable
+            Dim objFacilitiesTable As DataTable
             Dim objDataSetInventoryLocations As DataSet
             Dim objDatabase As Support.Database
             Dim strInventoryLocation As String
@@ -83,8 +83,8 @@ Namespace ContractManagement.Customer
 
             ' A DataTable can belong to only one DataSet, so a copy is added rather than the
             ' caller's table.
-            objFacilitieTable = Facilities.Copy
-            objDataSetFacilities.Tables.Add(objFacilitieTable)
+            objFacilitiesTable = Facilities.Copy
+            objDataSetFacilities.Tables.Add(objFacilitiesTable)
             objDataSetFacilities.Tables(0).TableName = "Facilities"
 
             objDataSetInventoryLocations.Tables.Add("InventoryLocations")

@@ -131,14 +131,14 @@ Namespace ContractManagement.Detailed
                     Dim larrDataRows() As System.Data.DataRow = _
                         ldatChanges.Tables(0).Select("ContractDetailedCADListingID=" & _
                                                      ldrNewRow("ContractDetailedCADListingID").ToString)
-                    Dim tintIndex As Integer = 0
-                    While tintIndex < larrDataRows.Length
-                        Dim pdrRow As DataRow = larrDataRows(tintIndex)
-                        pdrRow("ItemID") = ldrNewRow("ItemID")
+                    Dim lintIndex As Integer = 0
+                    While lintIndex < larrDataRows.Length
+                        Dim ldrRow As DataRow = larrDataRows(lintIndex)
+                        ldrRow("ItemID") = ldrNewRow("ItemID")
                         If ldatChanges.Tables(0).Columns.Contains("CDCLID_BasedOff") AndAlso NewItems.Columns.Contains("CDCLID_BasedOff") Then
-                            pdrRow("CDCLID_BasedOff") = ldrNewRow("CDCLID_BasedOff")
+                            ldrRow("CDCLID_BasedOff") = ldrNewRow("CDCLID_BasedOff")
                         End If
-                        tintIndex += 1
+                        lintIndex += 1
                     End While
                 Next
             End If
@@ -180,7 +180,7 @@ Namespace ContractManagement.Detailed
 
             If Not pobjRevisionDataset Is Nothing Then
 
-                Dim pobjRevisionXMLDataSet As DataSet = pobjRevisionDataset.Clone()
+                Dim lobjRevisionXMLDataSet As DataSet = pobjRevisionDataset.Clone()
                 ' AcceptChanges runs on the caller's DataSet, which is passed ByRef. Every row
                 ' there loses its Added or Modified state, and rows marked Deleted are removed for
                 ' good. The Clone above copies only the schema, so it is not affected.
@@ -196,7 +196,7 @@ Namespace ContractManagement.Detailed
                     AndAlso Not (IgnoreRemoveItems And ldrDataRow.Item("RevisionStatus") = 2) Then
                         ' ImportRow copies the row and its values into the clone, so building the
                         ' XML leaves the caller's table as it was apart from AcceptChanges.
-                        pobjRevisionXMLDataSet.Tables(0).ImportRow(ldrDataRow)
+                        lobjRevisionXMLDataSet.Tables(0).ImportRow(ldrDataRow)
                     End If
                 Next
                 GC.Collect()
@@ -204,7 +204,7 @@ Namespace ContractManagement.Detailed
 
                 ' These five parameters are sent only when a revision DataSet is given. Otherwise
                 ' the procedure is called without them.
-                lobjDatabase.Add("@XML", pobjRevisionXMLDataSet.GetXml())
+                lobjDatabase.Add("@XML", lobjRevisionXMLDataSet.GetXml())
                 lobjDatabase.Add("@IgnoreNewItems", IgnoreNewItems)
                 lobjDatabase.Add("@IgnoreChangeItems", IgnoreChangeItems)
                 lobjDatabase.Add("@IgnoreRemoveItems", IgnoreRemoveItems)
@@ -360,23 +360,23 @@ Namespace ContractManagement.Detailed
             lobjDatabase.Add("@ContractID", tnContractID)
             lobjDatabase.Add("@SessionGUID", SessionGUID)
 
-            Dim pobjDataSet As DataSet = CType(lobjDatabase.Execute(Database.ResultType.DataSet, False, True), DataSet)
+            Dim lobjDataSet As DataSet = CType(lobjDatabase.Execute(Database.ResultType.DataSet, False, True), DataSet)
 
             ' Five result sets are named by position and must come back in this order. The
             ' relation is created without constraints (last argument False), so
             ' ProductionWorkOrderContract rows with no matching work order raise no error, and
             ' ProductionWorkOrderID need not be unique in the parent table.
-            pobjDataSet.Tables(0).TableName = "ContractDetailedCADListing"
-            pobjDataSet.Tables(1).TableName = "RecordTypeCounts"
-            pobjDataSet.Tables(2).TableName = "NestedMarkItems"
-            pobjDataSet.Tables(3).TableName = "ProductionWorkOrder"
-            pobjDataSet.Tables(4).TableName = "ProductionWorkOrderContract"
-            pobjDataSet.Relations.Add("ItemSource", _
-             pobjDataSet.Tables("ProductionWorkOrder").Columns("ProductionWorkOrderID"), _
-             pobjDataSet.Tables("ProductionWorkOrderContract").Columns("ProductionWorkOrderID"), _
+            lobjDataSet.Tables(0).TableName = "ContractDetailedCADListing"
+            lobjDataSet.Tables(1).TableName = "RecordTypeCounts"
+            lobjDataSet.Tables(2).TableName = "NestedMarkItems"
+            lobjDataSet.Tables(3).TableName = "ProductionWorkOrder"
+            lobjDataSet.Tables(4).TableName = "ProductionWorkOrderContract"
+            lobjDataSet.Relations.Add("ItemSource", _
+             lobjDataSet.Tables("ProductionWorkOrder").Columns("ProductionWorkOrderID"), _
+             lobjDataSet.Tables("ProductionWorkOrderContract").Columns("ProductionWorkOrderID"), _
              False)
 
-            Return pobjDataSet
+            Return lobjDataSet
 
         End Function
 

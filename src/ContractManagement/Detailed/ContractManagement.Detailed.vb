@@ -97,14 +97,14 @@ Namespace ContractManagement.Detailed
 
             Dim dsFacilities As New DataSet
             Dim dsInventory As New DataSet()
-            Dim dtLocation As DataTable
+            Dim dtFacilities As DataTable
             Dim adrLocation As DataRow
 
 
             'Set properties in the DataSet and Table format for Facilities XML
-            dtLocation = Facilities.Copy
+            dtFacilities = Facilities.Copy
 
-            dsFacilities.Tables.Add(dtLocation)
+            dsFacilities.Tables.Add(dtFacilities)
             dsFacilities.Tables(0).TableName = "Facilities"
             'Set properties in the DataSet and Table format for Inventory XML
 

@@ -189,13 +189,13 @@ Public Class ContractMarkItem
         Return Not objDatabase.Execute(Database.ResultType.Scalar, False, True)
     End Function
 
-    Public Sub BatchUpdate(ByVal pobjDataSet As DataSet, ByVal pIgnoreForProcurement As Byte, ByVal pBatckFlush As Integer, ByVal pCreateProductionWorkOrder As Integer, ByVal pApplyToAllMarkItems As Byte, ByVal pstrNotes As String, ByVal pblnAppendNotes As Boolean, ByVal pstrPaintFinish As String, ByVal pintBundleID As Integer)
+    Public Sub BatchUpdate(ByVal pobjDataSet As DataSet, ByVal pIgnoreForProcurement As Byte, ByVal pBackFlush As Integer, ByVal pCreateProductionWorkOrder As Integer, ByVal pApplyToAllMarkItems As Byte, ByVal pstrNotes As String, ByVal pblnAppendNotes As Boolean, ByVal pstrPaintFinish As String, ByVal pintBundleID As Integer)
         Dim objDatabase As New Database("p_obj_contract_detailedlisting_markitem_batchupdate", Me.ConnectString, True)
 
         objDatabase.Add("@username", Me.UserName)
         objDatabase.Add("@XML", pobjDataSet.GetXml())
         objDatabase.Add("@IgnoreForProcurement", pIgnoreForProcurement)
-        objDatabase.Add("@BackFlush", pBatckFlush)
+        objDatabase.Add("@BackFlush", pBackFlush)
         objDatabase.Add("@CreateProductionWorkOrder", pCreateProductionWorkOrder)
         objDatabase.Add("@ApplyToAllMarkItems", pApplyToAllMarkItems)
         objDatabase.Add("@Notes", pstrNotes)
