@@ -357,7 +357,6 @@ Namespace Production
             Dim pobjColumnNames As New ArrayList
             Dim pobjColumnsToDelete As New ArrayList
             Dim objEmployeeDataSet As DataSet
-            Dim pobjTargetDataSet As DataSet
             Dim pobjSourceDataSet As DataSet
             Dim pobjMovedDataSet As DataSet = ProcessesDataset.Copy
             objEmployeeDataSet = EmployeeDataSet.Clone()

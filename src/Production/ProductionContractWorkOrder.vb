@@ -1,4 +1,3 @@
-Imports VelveTra.Parameters
 Namespace Production
 ''' <summary>
 ''' Represents a Production Contract Work Order object
@@ -198,30 +197,30 @@ Public Class ProductionContractWorkOrder
    Public Sub UnIssueMarkItems_By_NRIL(ByVal NestingResultItemListing As DataSet)
 
       ' Strip out all tables except nesting result item listing
-      Dim ClenasNestingResultItemListing As DataSet = NestingResultItemListing.Clone
+      Dim CleansedNestingResultItemListing As DataSet = NestingResultItemListing.Clone
       ' The relation has to be removed before the tables: a table that still takes part in a
       ' relation cannot be removed. Each relation and table named here must exist in the input, or
       ' Remove throws ArgumentException.
-      ClenasNestingResultItemListing.Relations.Remove("ItemSource")
-      ClenasNestingResultItemListing.Tables.Remove("NestingResultAllocation")
-      ClenasNestingResultItemListing.Tables.Remove("NestingResult")
+      CleansedNestingResultItemListing.Relations.Remove("ItemSource")
+      CleansedNestingResultItemListing.Tables.Remove("NestingResultAllocation")
+      CleansedNestingResultItemListing.Tables.Remove("NestingResult")
 
-      Dim DataRowNRILperm As DataRow
-      Dim DataColumn As DataColumn
+      Dim DataRowNRIL As DataRow
+      Dim objColumn As DataColumn
       ' Select throws if the table has no Uncut column. If no rows match, the XML holds only the
       ' DataSet root element.
-      For Each DataRowNRILperm In NestingResultItemListing.Tables("NestingResultItemListing").Select("Uncut=True")
+      For Each DataRowNRIL In NestingResultItemListing.Tables("NestingResultItemListing").Select("Uncut=True")
          ' Rows are imported before any columns are dropped, so ImportRow copies into a table with
          ' the full schema.
-         ClenasNestingResultItemListing.Tables("NestingResultItemListing").ImportRow(DataRowNRILperm)
+         CleansedNestingResultItemListing.Tables("NestingResultItemListing").ImportRow(DataRowNRIL)
       Next
 
       ' This loop walks the source table's columns, not the clone's, because removing from a
       ' collection while enumerating it would throw. A column the clone still uses in a constraint
       ' or expression cannot be removed, so only the ID column may carry one.
-      For Each DataColumn In NestingResultItemListing.Tables("NestingResultItemListing").Columns
-         If Not DataColumn.ColumnName = "NestingResultItemListingID" Then
-            ClenasNestingResultItemListing.Tables("NestingResultItemListing").Columns.Remove(DataColumn.ColumnName)
+      For Each objColumn In NestingResultItemListing.Tables("NestingResultItemListing").Columns
+         If Not objColumn.ColumnName = "NestingResultItemListingID" Then
+            CleansedNestingResultItemListing.Tables("NestingResultItemListing").Columns.Remove(objColumn.ColumnName)
          End If
       Next
 
@@ -234,7 +233,7 @@ Public Class ProductionContractWorkOrder
       objDBO.Add("@username", UserName)
       ' GetXml writes the clone under its DataSetName root. It holds one element per kept row,
       ' each with only NestingResultItemListingID.
-      objDBO.Add("@NestingResultItemListing", ClenasNestingResultItemListing.GetXml())
+      objDBO.Add("@NestingResultItemListing", CleansedNestingResultItemListing.GetXml())
 
       ' Execute SP
       objDBO.Execute(VelveTra.Support.Database.ResultType.Scalar, False, True)
@@ -248,23 +247,23 @@ Public Class ProductionContractWorkOrder
    Public Sub UnIssue_By_PWOC(ByVal ProductionWorkOrderContract As DataSet)
 
       ' Strip out all tables except production work order contract
-      Dim CleansProductionWorkOrderContract As DataSet = ProductionWorkOrderContract.Clone
-      CleansProductionWorkOrderContract.Relations.Remove("ItemSource")
-      CleansProductionWorkOrderContract.Tables.Remove("ContractDetailedCADListing")
-      CleansProductionWorkOrderContract.Tables.Remove("RecordTypeCounts")
-      CleansProductionWorkOrderContract.Tables.Remove("NestedMarkItems")
-      CleansProductionWorkOrderContract.Tables.Remove("ProductionWorkOrder")
+      Dim CleansedProductionWorkOrderContract As DataSet = ProductionWorkOrderContract.Clone
+      CleansedProductionWorkOrderContract.Relations.Remove("ItemSource")
+      CleansedProductionWorkOrderContract.Tables.Remove("ContractDetailedCADListing")
+      CleansedProductionWorkOrderContract.Tables.Remove("RecordTypeCounts")
+      CleansedProductionWorkOrderContract.Tables.Remove("NestedMarkItems")
+      CleansedProductionWorkOrderContract.Tables.Remove("ProductionWorkOrder")
 
-      Dim DataRowNRILperm As DataRow
-      Dim DataColumn As DataColumn
+      Dim DataRowPWOC As DataRow
+      Dim objColumn As DataColumn
       ' Select throws if the table has no UnIssue column. If no rows match, the XML has no rows.
-      For Each DataRowNRILperm In ProductionWorkOrderContract.Tables("ProductionWorkOrderContract").Select("UnIssue=True")
-         CleansProductionWorkOrderContract.Tables("ProductionWorkOrderContract").ImportRow(DataRowNRILperm)
+      For Each DataRowPWOC In ProductionWorkOrderContract.Tables("ProductionWorkOrderContract").Select("UnIssue=True")
+         CleansedProductionWorkOrderContract.Tables("ProductionWorkOrderContract").ImportRow(DataRowPWOC)
       Next
 
-      For Each DataColumn In ProductionWorkOrderContract.Tables("ProductionWorkOrderContract").Columns
-         If Not DataColumn.ColumnName = "ProductionWorkOrderContractID" Then
-            CleansProductionWorkOrderContract.Tables("ProductionWorkOrderContract").Columns.Remove(DataColumn.ColumnName)
+      For Each objColumn In ProductionWorkOrderContract.Tables("ProductionWorkOrderContract").Columns
+         If Not objColumn.ColumnName = "ProductionWorkOrderContractID" Then
+            CleansedProductionWorkOrderContract.Tables("ProductionWorkOrderContract").Columns.Remove(objColumn.ColumnName)
          End If
       Next
 
@@ -275,7 +274,7 @@ Public Class ProductionContractWorkOrder
 
       ' Add Parameters to un-issue the work order contracts
       objDBO.Add("@username", UserName)
-      objDBO.Add("@ProductionWorkOrderContract", CleansProductionWorkOrderContract.GetXml())
+      objDBO.Add("@ProductionWorkOrderContract", CleansedProductionWorkOrderContract.GetXml())
 
       ' Execute SP
       objDBO.Execute(VelveTra.Support.Database.ResultType.Scalar, False, True)

@@ -78,19 +78,19 @@ Public Class ProductionCutting
         End If
 
         Dim objDB As New VelveTra.Support.Database("p_obj_production_cutting_inventory_search", ConnectString, True)
-        objDB.Add("@username", (UserName))
-        objDB.Add("@rows", (rows))
-        objDB.Add("@id", (pintItemId))
-        objDB.Add("@p1", (pintLocationID))
-        objDB.Add("@p2", (pstrYardRef))
-        objDB.Add("@p3", (pintsectiontypeid))
-        objDB.Add("@p4", (pstrsectionsize))
-        objDB.Add("@p5", (pContractID))
-        objDB.Add("@p6", (pPhaseID))
+        objDB.Add("@username", UserName)
+        objDB.Add("@rows", rows)
+        objDB.Add("@id", pintItemId)
+        objDB.Add("@p1", pintLocationID)
+        objDB.Add("@p2", pstrYardRef)
+        objDB.Add("@p3", pintsectiontypeid)
+        objDB.Add("@p4", pstrsectionsize)
+        objDB.Add("@p5", pContractID)
+        objDB.Add("@p6", pPhaseID)
         objDB.Add("@p7", CInt(SearchOption))
         ' A facility of 0 means no facility filter, and @p8 is not sent at all.
         If Not pFacilityID = 0 Then
-            objDB.Add("@p8", (pFacilityID))
+            objDB.Add("@p8", pFacilityID)
         End If
 
         SearchInventory = objDB.Execute(VelveTra.Support.Database.ResultType.DataSet, False, True)
@@ -106,10 +106,10 @@ Public Class ProductionCutting
     Public Function GetComponentMarks(pintItemId As Integer, pintReservationID As Integer, pintcontractID As Integer, pintphaseID As Integer) As DataSet
 
         Dim objDB As New VelveTra.Support.Database("p_obj_production_cutting_getmarksforcut", ConnectString, True)
-        objDB.Add("@username", (UserName))
-        objDB.Add("@ItemID", (pintItemId))
-        objDB.Add("@ContractID", (pintcontractID))
-        objDB.Add("@PhaseID", (pintphaseID))
+        objDB.Add("@username", UserName)
+        objDB.Add("@ItemID", pintItemId)
+        objDB.Add("@ContractID", pintcontractID)
+        objDB.Add("@PhaseID", pintphaseID)
 
         GetComponentMarks = objDB.Execute(VelveTra.Support.Database.ResultType.DataSet, False, True)
         GetComponentMarks.DataSetName = "WorkShopInventory"
@@ -118,13 +118,13 @@ Public Class ProductionCutting
     Public Function GetBatchCutPlans(pintcontractID As Integer, pintPhaseID As Integer, pintBatchID As Integer, pintLotID As Integer, Optional ByVal pintFacilityID As Integer = 0) As DataSet
 
         Dim objDB As New VelveTra.Support.Database("p_obj_production_cutting_getbatchcutplan", ConnectString, True)
-        objDB.Add("@username", (UserName))
-        objDB.Add("@ContractID", (pintcontractID))
-        objDB.Add("@PhaseID", (pintPhaseID))
-        objDB.Add("@BatchID", (pintBatchID))
-        objDB.Add("@LotID", (pintLotID))
+        objDB.Add("@username", UserName)
+        objDB.Add("@ContractID", pintcontractID)
+        objDB.Add("@PhaseID", pintPhaseID)
+        objDB.Add("@BatchID", pintBatchID)
+        objDB.Add("@LotID", pintLotID)
         If Not pintFacilityID = 0 Then
-            objDB.Add("@FacilityID", (pintFacilityID))
+            objDB.Add("@FacilityID", pintFacilityID)
         End If
 
         GetBatchCutPlans = objDB.Execute(VelveTra.Support.Database.ResultType.DataSet, False, True)
@@ -132,10 +132,10 @@ Public Class ProductionCutting
     Public Function GetNotForProcurementPlans(pintcontractID As Integer, pintPhaseID As Integer, pintLotID As Integer) As DataSet
 
         Dim objDB As New VelveTra.Support.Database("p_obj_production_cutting_getnotforprocurementplan", ConnectString, True)
-        objDB.Add("@username", (UserName))
-        objDB.Add("@ContractID", (pintcontractID))
-        objDB.Add("@PhaseID", (pintPhaseID))
-        objDB.Add("@LotID", (pintLotID))
+        objDB.Add("@username", UserName)
+        objDB.Add("@ContractID", pintcontractID)
+        objDB.Add("@PhaseID", pintPhaseID)
+        objDB.Add("@LotID", pintLotID)
 
         GetNotForProcurementPlans = objDB.Execute(VelveTra.Support.Database.ResultType.DataSet, False, True)
     End Function
@@ -147,9 +147,9 @@ Public Class ProductionCutting
     Public Sub GetCuttingPlanInventory(TransID As Integer, ByRef pallocationdataset As DataSet)
 
         Dim objDB As New VelveTra.Support.Database("p_obj_production_cutting_cuttingplan_add", ConnectString, True)
-        objDB.Add("@username", (UserName))
-        objDB.Add("@TransactionID", (TransID))
-        objDB.Add("@XML", (pallocationdataset.GetXml))
+        objDB.Add("@username", UserName)
+        objDB.Add("@TransactionID", TransID)
+        objDB.Add("@XML", pallocationdataset.GetXml)
         Try
             objDB.Execute(VelveTra.Support.Database.ResultType.DataSet, False, True)
         Catch ex As Exception
@@ -163,8 +163,8 @@ Public Class ProductionCutting
     Public Sub Deleteline(TransactionLineID As Integer)
 
         Dim objDB As New VelveTra.Support.Database("p_obj_production_cutting_line_delete", ConnectString, True)
-        objDB.Add("@username", (UserName))
-        objDB.Add("@id", (TransactionLineID))
+        objDB.Add("@username", UserName)
+        objDB.Add("@id", TransactionLineID)
         objDB.Execute(VelveTra.Support.Database.ResultType.DataSet, False, True)
     End Sub
 
@@ -175,9 +175,9 @@ Public Class ProductionCutting
 
 
         Dim objDB As New VelveTra.Support.Database("p_obj_production_cutting_line_add", ConnectString, True)
-        objDB.Add("@username", (UserName))
-        objDB.Add("@id", (pintTransactionLineID))
-        objDB.Add("@LineType", (pintLineType))
+        objDB.Add("@username", UserName)
+        objDB.Add("@id", pintTransactionLineID)
+        objDB.Add("@LineType", pintLineType)
 
         objDB.Execute(VelveTra.Support.Database.ResultType.DataSet, False, True)
     End Sub
@@ -188,10 +188,10 @@ Public Class ProductionCutting
 
 
         Dim objDB As New VelveTra.Support.Database("p_obj_production_cutting_markitem_add", ConnectString, True)
-        objDB.Add("@username", (UserName))
-        objDB.Add("@id", (pintTransactionLineID))
-        objDB.Add("@ContractMarkPhaseLotItemID", (pintContractMarkPhaseLotItemID))
-        objDB.Add("@Quantity", (pdblQuantity))
+        objDB.Add("@username", UserName)
+        objDB.Add("@id", pintTransactionLineID)
+        objDB.Add("@ContractMarkPhaseLotItemID", pintContractMarkPhaseLotItemID)
+        objDB.Add("@Quantity", pdblQuantity)
 
         objDB.Execute(VelveTra.Support.Database.ResultType.DataSet, False, True)
     End Sub
@@ -200,10 +200,10 @@ Public Class ProductionCutting
 
 
         Dim objDB As New VelveTra.Support.Database("p_obj_production_cutting_inventory_add", ConnectString, True)
-        objDB.Add("@username", (UserName))
-        objDB.Add("@id", (pintItemInventoryID))
-        objDB.Add("@TransactionID", (PintHeaderID))
-        objDB.Add("@Quantity", (pdblQuantity))
+        objDB.Add("@username", UserName)
+        objDB.Add("@id", pintItemInventoryID)
+        objDB.Add("@TransactionID", PintHeaderID)
+        objDB.Add("@Quantity", pdblQuantity)
 
         objDB.Execute(VelveTra.Support.Database.ResultType.DataSet, False, True)
     End Sub
@@ -211,8 +211,8 @@ Public Class ProductionCutting
     Public Function GetCompletedContractListingInventory(pintContractListingID As Integer) As DataSet
 
         Dim objDB As New VelveTra.Support.Database("p_obj_production_cutting_completed_contract_inventory", ConnectString, True)
-        objDB.Add("@username", (UserName))
-        objDB.Add("@id", (pintContractListingID))
+        objDB.Add("@username", UserName)
+        objDB.Add("@id", pintContractListingID)
 
         GetCompletedContractListingInventory = objDB.Execute(VelveTra.Support.Database.ResultType.DataSet, False, True)
     End Function

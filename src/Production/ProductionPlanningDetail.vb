@@ -19,11 +19,11 @@ Public Class ProductionPlanningDetail
         ' Executes a stored procedure
 
         Dim objDB As New VelveTra.Support.Database("p_obj_production_detailedplanning_unplanned", ConnectString, True)
-        objDB.Add("@UserName", (UserName))
-        objDB.Add("@FacilityID", (FacilityID))
-        objDB.Add("@FromDate", (FromDate))
-        objDB.Add("@ToDate", (ToDate))
-        objDB.Add("@xml", (PlannedData.GetXml))
+        objDB.Add("@UserName", UserName)
+        objDB.Add("@FacilityID", FacilityID)
+        objDB.Add("@FromDate", FromDate)
+        objDB.Add("@ToDate", ToDate)
+        objDB.Add("@xml", PlannedData.GetXml)
 
         GetUnplannedItems = objDB.Execute(VelveTra.Support.Database.ResultType.DataSet, False, True)
 
@@ -40,13 +40,13 @@ Public Class ProductionPlanningDetail
         ' Executes a stored procedure
 
         Dim objDB As New VelveTra.Support.Database("p_obj_production_detailedplanning_workorders", ConnectString, True)
-        objDB.Add("@UserName", (UserName))
-        objDB.Add("@PlanningDetail", (SelectData.GetXml))
-        objDB.Add("@StartDate", (StartDate))
-        objDB.Add("@EndDate", (EndDate))
-        objDB.Add("@ExcludeStarted", (ExcludeStarted))
-        objDB.Add("@IncludeClosed", (IncludeClosed))
-        objDB.Add("@ExcludeNonWorkStation", (ExcludeNonWorkStation))
+        objDB.Add("@UserName", UserName)
+        objDB.Add("@PlanningDetail", SelectData.GetXml)
+        objDB.Add("@StartDate", StartDate)
+        objDB.Add("@EndDate", EndDate)
+        objDB.Add("@ExcludeStarted", ExcludeStarted)
+        objDB.Add("@IncludeClosed", IncludeClosed)
+        objDB.Add("@ExcludeNonWorkStation", ExcludeNonWorkStation)
 
         GetWorkOrders = objDB.Execute(VelveTra.Support.Database.ResultType.DataSet, False, True)
 
@@ -63,9 +63,9 @@ Public Class ProductionPlanningDetail
         ' Executes a stored procedure
 
         Dim objDB As New VelveTra.Support.Database("p_obj_production_planning_detail_cancel_workorder", ConnectString, True)
-        objDB.Add("@UserName", (UserName))
-        objDB.Add("@ProductionWorkOrderID", (ProductionWorkOrderID))
-        objDB.Add("@LotID", (LotID))
+        objDB.Add("@UserName", UserName)
+        objDB.Add("@ProductionWorkOrderID", ProductionWorkOrderID)
+        objDB.Add("@LotID", LotID)
         objDB.Execute(VelveTra.Support.Database.ResultType.Scalar, False, True)
 
     End Sub
@@ -80,16 +80,16 @@ Public Class ProductionPlanningDetail
         ' Executes a stored procedure
 
         Dim objDB As New VelveTra.Support.Database("p_obj_production_detailedplanning_update_process", ConnectString, True)
-        objDB.Add("@UserName", (UserName))
-        objDB.Add("@LotID", (LotID))
-        objDB.Add("@WorkOrderTypeID", (WorkOrderTypeID))
-        objDB.Add("@ProductionWorkOrderID", (ProductionWorkOrderID))
-        objDB.Add("@ProductionProcessID", (ProductionProcessID))
-        objDB.Add("@ProductionWorkStationID", (ProductionWorkStationID))
-        objDB.Add("@OldProductionWorkStationID", (OldProductionWorkStationID))
-        objDB.Add("@OldItemLocationID", (OldItemLocationID))
-        objDB.Add("@FixedMinutes", (FixedMinutes))
-        objDB.Add("@PerUnitMinutes", (PerUnitMinutes))
+        objDB.Add("@UserName", UserName)
+        objDB.Add("@LotID", LotID)
+        objDB.Add("@WorkOrderTypeID", WorkOrderTypeID)
+        objDB.Add("@ProductionWorkOrderID", ProductionWorkOrderID)
+        objDB.Add("@ProductionProcessID", ProductionProcessID)
+        objDB.Add("@ProductionWorkStationID", ProductionWorkStationID)
+        objDB.Add("@OldProductionWorkStationID", OldProductionWorkStationID)
+        objDB.Add("@OldItemLocationID", OldItemLocationID)
+        objDB.Add("@FixedMinutes", FixedMinutes)
+        objDB.Add("@PerUnitMinutes", PerUnitMinutes)
         objDB.Execute(VelveTra.Support.Database.ResultType.Scalar, False, True)
 
     End Sub
@@ -101,10 +101,10 @@ Public Class ProductionPlanningDetail
         ' Executes a stored procedure
 
         Dim objDB As New VelveTra.Support.Database("p_obj_production_detailedplanning_workorderpriority", ConnectString, True)
-        objDB.Add("@UserName", (UserName))
-        objDB.Add("@PlanningDetail", (SelectData.GetXml))
-        objDB.Add("@StartDate", (StartDate))
-        objDB.Add("@EndDate", (EndDate))
+        objDB.Add("@UserName", UserName)
+        objDB.Add("@PlanningDetail", SelectData.GetXml)
+        objDB.Add("@StartDate", StartDate)
+        objDB.Add("@EndDate", EndDate)
 
         GetWorkOrdersPriority = objDB.Execute(VelveTra.Support.Database.ResultType.DataSet, False, True)
 
@@ -121,9 +121,9 @@ Public Class ProductionPlanningDetail
         ' Executes a stored procedure
 
         Dim objDB As New VelveTra.Support.Database("p_obj_production_detailedplanning_workorderpriority_update", ConnectString, True)
-        objDB.Add("@UserName", (UserName))
-        objDB.Add("@PriorityData", (PriorityData.GetXml))
-        objDB.Add("@StartDate", (StartDate))
+        objDB.Add("@UserName", UserName)
+        objDB.Add("@PriorityData", PriorityData.GetXml)
+        objDB.Add("@StartDate", StartDate)
 
         Dim ds As DataSet = objDB.Execute(VelveTra.Support.Database.ResultType.Scalar, False, True)
 

@@ -20,8 +20,8 @@ Public Class ProductionPlanningLongRange
 
     Public Sub Updatedata(tdsUpdates As DataSet)
         Dim objDB As New VelveTra.Support.Database(StoredProcUpdate, ConnectString, True)
-        objDB.Add("@username", (UserName))
-        objDB.Add("@xml", (tdsUpdates.GetXml))
+        objDB.Add("@username", UserName)
+        objDB.Add("@xml", tdsUpdates.GetXml)
 
         objDB.Execute(VelveTra.Support.Database.ResultType.Scalar, False, True)
 
@@ -30,10 +30,10 @@ Public Class ProductionPlanningLongRange
     Public Function RetrieveData(dteStartDate As String, dteEndDate As String, Optional tintFacility As Integer = -1) As DataSet
 
         Dim objDB As New VelveTra.Support.Database(StoredProcGetByID, ConnectString, True)
-        objDB.Add("@username", (UserName))
-        objDB.Add("@StartDate", (dteStartDate))
-        objDB.Add("@EndDate", (dteEndDate))
-        objDB.Add("@Facility", (tintFacility))
+        objDB.Add("@username", UserName)
+        objDB.Add("@StartDate", dteStartDate)
+        objDB.Add("@EndDate", dteEndDate)
+        objDB.Add("@Facility", tintFacility)
 
 
         RetrieveData = objDB.Execute(VelveTra.Support.Database.ResultType.DataSet, False, True)
@@ -59,7 +59,7 @@ Public Class ProductionPlanningLongRange
     Public Function RetrieveData() As DataSet
 
         Dim objDB As New VelveTra.Support.Database(StoredProcGetByID, ConnectString, True)
-        objDB.Add("@username", (UserName))
+        objDB.Add("@username", UserName)
 
         RetrieveData = objDB.Execute(VelveTra.Support.Database.ResultType.DataSet, False, True)
         RenameDataTables(RetrieveData)

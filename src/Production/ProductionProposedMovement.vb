@@ -36,8 +36,8 @@ Public Class ProductionProposedMovement
     Public Sub DeleteMovementItems(pobjDataSet As DataSet)
 
         Dim objDB As New VelveTra.Support.Database("p_obj_production_proposed_movement_delete_items", ConnectString, True)
-        objDB.Add("@username", (UserName))
-        objDB.Add("@xml", (pobjDataSet.GetXml))
+        objDB.Add("@username", UserName)
+        objDB.Add("@xml", pobjDataSet.GetXml)
 
         objDB.Execute(VelveTra.Support.Database.ResultType.Scalar, False, True)
     End Sub
@@ -49,8 +49,8 @@ Public Class ProductionProposedMovement
     Public Function GetMovementItems(pobjDataSet As DataSet, DisplayInstances As Boolean) As DataSet
 
         Dim objDB As New VelveTra.Support.Database("p_obj_production_proposed_movement_items_get", ConnectString, True)
-        objDB.Add("@username", (UserName))
-        objDB.Add("@xml", (pobjDataSet.GetXml))
+        objDB.Add("@username", UserName)
+        objDB.Add("@xml", pobjDataSet.GetXml)
         objDB.Add("@DisplayInstances", DisplayInstances)
 
         GetMovementItems = objDB.Execute(VelveTra.Support.Database.ResultType.DataSet, False, True)
@@ -65,8 +65,8 @@ Public Class ProductionProposedMovement
     Public Function GetProcessesToAdd(pobjDataSet As DataSet) As DataSet
 
         Dim objDB As New VelveTra.Support.Database("p_obj_production_proposed_movement_getprocesses_toadd", ConnectString, True)
-        objDB.Add("@username", (UserName))
-        objDB.Add("@xml", (pobjDataSet.GetXml))
+        objDB.Add("@username", UserName)
+        objDB.Add("@xml", pobjDataSet.GetXml)
 
         GetProcessesToAdd = objDB.Execute(VelveTra.Support.Database.ResultType.DataSet, False, True)
         GetProcessesToAdd.Tables(0).TableName = "ProductionProposedMovementItem"
@@ -82,8 +82,8 @@ Public Class ProductionProposedMovement
     Public Sub AddMovementItems(pobjDataSet As DataSet)
 
         Dim objDB As New VelveTra.Support.Database("p_obj_production_proposed_movement_items_add", ConnectString, True)
-        objDB.Add("@username", (UserName))
-        objDB.Add("@xml", (pobjDataSet.GetXml))
+        objDB.Add("@username", UserName)
+        objDB.Add("@xml", pobjDataSet.GetXml)
 
         Dim ds As DataSet = objDB.Execute(VelveTra.Support.Database.ResultType.Scalar, False, True)
 
