@@ -160,8 +160,7 @@ Public Class BarcodeInterface
         lobjDatabase.Add("@SessionGUID", pstrSessionGUID)
         lobjDatabase.Add("@MoveForwards", pintMoveForwards)
 
-        Dim lintPTMID As Integer = CInt(lobjDatabase.Execute(Support.Database.ResultType.Scalar, False, True))
-        Return lintPTMID
+        Return CInt(lobjDatabase.Execute(Support.Database.ResultType.Scalar, False, True))
     End Function
 
     ''' <summary>

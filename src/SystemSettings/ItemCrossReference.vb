@@ -42,15 +42,14 @@ Public Class ItemCrossReference
                                      Optional pBatchSize As Integer = 1, _
                                      Optional ByVal tarrParameters() As Object = Nothing) As Boolean
         Dim blnImported As Boolean = False
-        Dim nodeCrossRefObject As Xml.XmlElement
         Dim nodeBatch As Xml.XmlNode
         Dim nodeItemCrossRefObjects As Xml.XmlNodeList
         Dim ds As DataSet
         Dim intNodeCount As Integer = 0
         Dim intCurrentNode As Integer = 0
         Dim objDB As Database
-        Dim ColumnValue As Object
-        Dim ColumnName As String
+        Dim ParameterValue As Object
+        Dim ParameterName As String
         Dim CrossRefXml As String
 
         If StoredProcImport = "" Then
@@ -99,18 +98,17 @@ Public Class ItemCrossReference
                             objDB.Add("@XML", "<Import>" & CrossRefXml & "</Import>")
                             If Not tarrParameters Is Nothing Then
                                 For i As Integer = 0 To tarrParameters.Length - 1
-                                    ColumnValue = Nothing
                                     ' Extra arguments are sent by position as @p1, @p2 and so on.
                                     ' A DBNull entry is skipped. A zero-length value, or Nothing,
                                     ' is sent as "*". For example, {"", DBNull.Value, 5} sends
                                     ' @p1="*" and @p3=5.
-                                    ColumnName = "@p" & (i + 1)
-                                    ColumnValue = tarrParameters(i)
-                                    If Not IsDBNull(ColumnValue) Then
-                                        If Len(ColumnValue) = 0 Then
-                                            ColumnValue = "*"
+                                    ParameterName = "@p" & (i + 1)
+                                    ParameterValue = tarrParameters(i)
+                                    If Not IsDBNull(ParameterValue) Then
+                                        If Len(ParameterValue) = 0 Then
+                                            ParameterValue = "*"
                                         End If
-                                        objDB.Add(ColumnName, ColumnValue)
+                                        objDB.Add(ParameterName, ParameterValue)
                                     End If
                                 Next
                             End If
@@ -126,7 +124,6 @@ Public Class ItemCrossReference
             Catch ex As Exception
                 MsgBox(ex.Message)
             Finally
-                nodeCrossRefObject = Nothing
                 nodeItemCrossRefObjects = Nothing
                 nodeBatch = Nothing
             End Try

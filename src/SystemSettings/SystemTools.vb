@@ -139,8 +139,8 @@ Public Class SystemTools
         Dim objDT As DataTable
         Dim objDT2 As DataTable
         Dim ds As DataSet
-        Dim dsr As DataRow
-        Dim ros As DataRow
+        Dim objSourceRow As DataRow
+        Dim objNameRow As DataRow
 
         objDatabase = New Database("master..sp_executesql", Me.ConnectString, True)
         ' The statement is fixed text with no parameters, so sp_executesql only runs it.
@@ -159,14 +159,14 @@ Public Class SystemTools
         ' column, whatever else the source table held.
         objDT2.Columns.Add("name")
 
-        For Each dsr In objDT.Rows
+        For Each objSourceRow In objDT.Rows
 
             'Create new row
-            ros = objDT2.NewRow()
-            ros("name") = dsr("name")
+            objNameRow = objDT2.NewRow()
+            objNameRow("name") = objSourceRow("name")
 
             'Add it to the new table
-            objDT2.Rows.Add(ros)
+            objDT2.Rows.Add(objNameRow)
 
         Next
 
