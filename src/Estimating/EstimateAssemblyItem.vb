@@ -126,10 +126,7 @@ Public Class EstimateAssemblyItem
             .Add("@username", Me.UserName)
             .Add("@XML", pobjDataSet.GetXml)
 
-            Dim intTemp As Integer
-            intTemp = CType(.Execute(Support.Database.ResultType.Scalar), Integer)
-
-            Return intTemp
+            Return CType(.Execute(Support.Database.ResultType.Scalar), Integer)
         End With
     End Function
 End Class

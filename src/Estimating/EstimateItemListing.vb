@@ -213,10 +213,7 @@ Public Class EstimateItemListing
             .Add("@UserName", Me.UserName)
             .Add("@XML", tobjDataSet.GetXml)
 
-            Dim intTemp As Integer
-            intTemp = CType(.Execute(Support.Database.ResultType.Scalar), Integer)
-
-            Return intTemp
+            Return CType(.Execute(Support.Database.ResultType.Scalar), Integer)
         End With
     End Function
 

@@ -118,7 +118,6 @@ Namespace Estimating
         ''' </summary>
         Public Sub Update(ByVal tobjDataSet As Object, ByVal FacilityID As Integer)
             Dim ldtbUpdate As Database
-            Dim lobjID As Guid
 
             ' This returns without error when no update procedure is configured, so callers cannot
             ' tell it from a successful save.

@@ -150,11 +150,11 @@ Namespace Item
 
             Dim ldtbProcSearch As Database
             Dim lobjDataSet As DataSet
-            Dim X = New DataSet
-            X.DataSetName = "Inventory"
+            Dim lobjIgnoreDataSet As New DataSet
+            lobjIgnoreDataSet.DataSetName = "Inventory"
             ' A DataTable can belong to only one DataSet. IgnoreInventory must not already be in
-            ' one or Add throws, and after this call it stays attached to X.
-            X.Tables.Add(IgnoreInventory)
+            ' one or Add throws, and after this call it stays attached to lobjIgnoreDataSet.
+            lobjIgnoreDataSet.Tables.Add(IgnoreInventory)
 
             ldtbProcSearch = New Database("p_obj_iteminventory_SearchAlternateItem", Me.ConnectString, True)
             ldtbProcSearch.Add("@username", Me.UserName)
@@ -164,7 +164,7 @@ Namespace Item
             ldtbProcSearch.Add("@Width", Width)
             ' Rows are sent as XML under an "Inventory" root, with elements named after
             ' IgnoreInventory's table name.
-            ldtbProcSearch.Add("@IgnoreInventory", X.GetXml)
+            ldtbProcSearch.Add("@IgnoreInventory", lobjIgnoreDataSet.GetXml)
             lobjDataSet = ldtbProcSearch.Execute(Database.ResultType.DataSet, False, True)
             lobjDataSet.DataSetName = "ItemSupplierObject"
             Return lobjDataSet

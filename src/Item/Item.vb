@@ -61,7 +61,6 @@ Public Class Item
         If Me.StoredProcInsert = "" Then Return 0
 
         Dim lintNewItemID As Integer
-        Dim lguidNewGUID As Guid
 
         Dim lobjDatabase As New Database(Me.StoredProcInsert, Me.ConnectString, True)
         lobjDatabase.Add("@UserName", Me.UserName)
@@ -91,7 +90,6 @@ Public Class Item
     Public Overrides Sub Update(ByVal tobjDataSet As Object)
         If Me.StoredProcUpdate = "" Then Exit Sub
 
-        Dim lguidNewGUID As Guid
 
 
         Dim lobjDatabase As New Database(Me.StoredProcUpdate, Me.ConnectString, True)

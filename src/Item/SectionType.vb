@@ -158,9 +158,9 @@ Namespace Item
                 ' Each pass joins up to pBatchSize records into one call. For example, five
                 ' records with a batch size of 2 give calls of 2, 2 and 1 records.
                 While intProcessedCount < intTotalCount
-                    Dim x As String = String.Empty
+                    Dim strBatchXML As String = String.Empty
                     For sendcount As Integer = 1 To pBatchSize
-                        x += objNodes(intProcessedCount).OuterXml
+                        strBatchXML += objNodes(intProcessedCount).OuterXml
                         intProcessedCount += 1
                         ' Leaving the loop once the last record is taken keeps the index from
                         ' running past the end of the node list.
@@ -169,10 +169,10 @@ Namespace Item
                         End If
                     Next
 
-                    If x <> String.Empty Then
+                    If strBatchXML <> String.Empty Then
                         Dim objDB As VelveTra.Support.Database = New Database(Me.StoredProcImport, Me.ConnectString, True)
                         objDB.Add("@UserName", Me.UserName)
-                        objDB.Add("@XML", "<Import>" & x & "</Import>")
+                        objDB.Add("@XML", "<Import>" & strBatchXML & "</Import>")
 
                         ' Extra values are named @p1, @p2 and so on by their position in the
                         ' array. A DBNull entry is skipped without shifting the others, so @p3
@@ -202,13 +202,13 @@ Namespace Item
 
                                 Case 1
                                     intErrorCount += 1
-                                    strErrors &= x
+                                    strErrors &= strBatchXML
                                 Case 2
                                     intDupCount += 1
-                                    strDuplicates &= x
+                                    strDuplicates &= strBatchXML
                                 Case 3 ' Do not increment the DupCount as it is double counting.
                                     intErrorCount += 1
-                                    strErrors &= x
+                                    strErrors &= strBatchXML
                             End Select
                         End If
                         objResult = Nothing

@@ -1,5 +1,4 @@
 Imports System.Xml
-Imports VelveTra.SQL
 Imports VelveTra.Support
 
 Namespace Item
@@ -30,24 +29,24 @@ Public Class SectionWizard
     '########################################################################################################
     Public Overrides Function Export(Optional ByVal pstrID As String = "") As String
         Dim _ExportedXmlString As String = ""
-        Dim _dsSectionRegions As New DataSet
+        Dim _dsSectionTypes As New DataSet
         Dim _ResultDoc As New XmlDocument
         Dim _currentDoc As New Xml.XmlDocument
         Dim _currentId As String = String.Empty
 
-        Dim _pocDatabase As Database
+        Dim _database As Database
 
-        _pocDatabase = New Database("p_obj_sectiontype_search", ConnectString, True)
-        _pocDatabase.Add("@username", UserName)
-        _dsSectionRegions = _pocDatabase.Execute(Database.ResultType.DataSet, False, True)
+        _database = New Database("p_obj_sectiontype_search", ConnectString, True)
+        _database.Add("@username", UserName)
+        _dsSectionTypes = _database.Execute(Database.ResultType.DataSet, False, True)
 
-        Dim _regionrow As DataRow
-        For Each _regionrow In _dsSectionRegions.Tables(0).Rows
+        Dim _sectionTypeRow As DataRow
+        For Each _sectionTypeRow In _dsSectionTypes.Tables(0).Rows
 
-            _pocDatabase = New Database(Me.StoredProcExport, Me.ConnectString, True)
-            _pocDatabase.Add("@username", Me.UserName)
-            _pocDatabase.Add("@SectionTypeID", _regionrow("SectionTypeID"))
-            _ExportedXmlString = _pocDatabase.Execute(Database.ResultType.Xml, False, True)
+            _database = New Database(Me.StoredProcExport, Me.ConnectString, True)
+            _database.Add("@username", Me.UserName)
+            _database.Add("@SectionTypeID", _sectionTypeRow("SectionTypeID"))
+            _ExportedXmlString = _database.Execute(Database.ResultType.Xml, False, True)
             _currentDoc = New Xml.XmlDocument
             _currentDoc.LoadXml(_ExportedXmlString)
             ' RID is read from the Region that holds the exported SectionType, and is used to find
