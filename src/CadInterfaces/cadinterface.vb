@@ -37,7 +37,6 @@ Namespace CadInterfaces
             Dim lobjDataSet As New DataSet
             Dim lintRecordID As Integer
             Dim lobjDatabase As Database
-            Dim lguiID As Guid
 
             'If no insert stored procedure exists then return
             If Me.StoredProcInsert = "" Then
@@ -71,7 +70,6 @@ Namespace CadInterfaces
         ''' </summary>
         Public Overrides Sub Update(ByVal tobjDataSet As Object)
             Dim lobjDatabase As Database
-            Dim lguiID As Guid
             Dim lobjCustomFieldsDataSet As DataSet
 
             'If no update stored procedure exists then return

@@ -35,21 +35,20 @@ Namespace Report
 
             ' Only the first row of the report table is read. A missing row or a null
             ' StoredProcedure throws here.
-            Dim vcFirstPart As String = CStr(oDS.Tables(Me.TableAlias1).Rows(0).Item("StoredProcedure"))
+            Dim vcStoredProcedure As String = CStr(oDS.Tables(Me.TableAlias1).Rows(0).Item("StoredProcedure"))
             Dim vcParameterName As String
             Dim vvalParameter As Object
             ' With no procedure, the loaded definition is returned with its first table's columns
             ' cleared.
-            If vcFirstPart = "" Then
+            If vcStoredProcedure = "" Then
                 oDS.Tables(0).Columns.Clear()
             Else
-                Me.mStoreProcedureExecuteName = vcFirstPart
+                Me.mStoreProcedureExecuteName = vcStoredProcedure
 
-                Dim oProc As Support.Database = New Support.Database(vcFirstPart, Me.ConnectString, True)
+                Dim oProc As Support.Database = New Support.Database(vcStoredProcedure, Me.ConnectString, True)
                 oProc.Add("@username", Me.UserName)
                 If Not tarrParameters Is Nothing Then
                     For intParam As Integer = 0 To tarrParameters.Length - 1
-                        vvalParameter = Nothing
                         ' + binds tighter than &, so index 0 gives "@p1".
                         vcParameterName = "@p" & intParam + 1
                         vvalParameter = tarrParameters(intParam)

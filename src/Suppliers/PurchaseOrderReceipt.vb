@@ -1,10 +1,8 @@
 Option Strict Off
 Option Explicit On
 
-Imports ACECRM
 Imports VelveTra.Support
 Imports VelveTra.Base
-Imports VelveTra.DataDictionary
 
 Namespace Suppliers
 ''' <summary>

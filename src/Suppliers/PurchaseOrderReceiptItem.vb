@@ -1,7 +1,6 @@
 Option Strict Off
 Option Explicit On
 
-Imports ACECRM
 Imports VelveTra.Support
 Imports VelveTra.Base
 

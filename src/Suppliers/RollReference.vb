@@ -1,8 +1,6 @@
 Option Strict Off
 Option Explicit On
 
-Imports ACECRM
-Imports VelveTra.DataDictionary
 Imports VelveTra.Support
 Imports VelveTra.Base
 
