@@ -79,7 +79,7 @@ Public Class DatabaseTests
         End Try
     End Sub
 
-    ''' <summary>An HTTP proxy on a free loopback port that hands each request for 0.0.0.0:1 on to the stand-in, one request a connection.</summary>
+    ''' <summary>An HTTP proxy on a free loopback port that hands each request for 0.0.0.0:1 on to the stand-in.</summary>
     Private Function StartProxy() As TcpListener
         Dim proxy As New TcpListener(IPAddress.Loopback, 0)
         proxy.Start()
@@ -88,18 +88,9 @@ Public Class DatabaseTests
                 Try
                     Do
                         Dim client As TcpClient = proxy.AcceptTcpClient()
-                        Dim server As New TcpClient("127.0.0.1", StandIn.Port)
-                        Dim head As String = ""
-                        Do Until head.EndsWith(vbCrLf & vbCrLf)
-                            head &= ChrW(client.GetStream().ReadByte())
-                        Loop
-                        Dim request As Byte() = Text.Encoding.ASCII.GetBytes(head.Replace("http://0.0.0.0:1/", "http://127.0.0.1:1/").Replace("Proxy-Connection: keep-alive", "Connection: close"))
-                        server.GetStream().Write(request, 0, request.Length)
-                        ' The body goes on in the background; it ends with an error once the connection closes.
-                        client.GetStream().CopyToAsync(server.GetStream())
-                        server.GetStream().CopyTo(client.GetStream())
-                        client.Close()
-                        server.Close()
+                        Dim relay As New Threading.Thread(Sub() RelayRequests(client))
+                        relay.IsBackground = True
+                        relay.Start()
                     Loop
                 Catch ex As SocketException
                     ' The proxy was stopped.
@@ -109,5 +100,36 @@ Public Class DatabaseTests
         accept.Start()
         Return proxy
     End Function
+
+    ''' <summary>Sends each request on the caller's connection to the stand-in on a connection of its own, and keeps the caller's connection open for the next one.</summary>
+    Private Sub RelayRequests(ByVal client As TcpClient)
+        Dim latin1 As Text.Encoding = Text.Encoding.GetEncoding(28591)
+        Dim caller As NetworkStream = client.GetStream()
+        Using client
+            Do
+                Dim head As String = ""
+                Do Until head.EndsWith(vbCrLf & vbCrLf)
+                    Dim read As Integer = caller.ReadByte()
+                    If read < 0 Then Return
+                    head &= ChrW(read)
+                Loop
+                If head.Contains("Expect: 100-continue") Then caller.Write(latin1.GetBytes("HTTP/1.1 100 Continue" & vbCrLf & vbCrLf), 0, 25)
+                Dim length As Text.RegularExpressions.Match = Text.RegularExpressions.Regex.Match(head, "Content-Length: (\d+)")
+                Dim body(If(length.Success, CInt(length.Groups(1).Value), 0) - 1) As Byte
+                Dim done As Integer = 0
+                Do While done < body.Length
+                    done += caller.Read(body, done, body.Length - done)
+                Loop
+                head = head.Replace("http://0.0.0.0:1/", "http://127.0.0.1:1/").Replace("Proxy-Connection: keep-alive", "Connection: close").Replace("Expect: 100-continue" & vbCrLf, "")
+                Using server As New TcpClient("127.0.0.1", StandIn.Port), answer As New IO.MemoryStream()
+                    server.GetStream().Write(latin1.GetBytes(head), 0, head.Length)
+                    server.GetStream().Write(body, 0, body.Length)
+                    server.GetStream().CopyTo(answer)
+                    Dim reply As Byte() = latin1.GetBytes(latin1.GetString(answer.ToArray()).Replace("Connection: close" & vbCrLf, ""))
+                    caller.Write(reply, 0, reply.Length)
+                End Using
+            Loop
+        End Using
+    End Sub
 
 End Class
