@@ -6,8 +6,6 @@
 Public MustInherit Class Additions
     Inherits VelveTra.Base.BaseBusinessObject
 
-    Private _additions As DataSet
-
     Public Sub New(ByVal tstrUserName As String, ByVal tstrConnectString As String)
         MyBase.New(tstrUserName, tstrConnectString)
 

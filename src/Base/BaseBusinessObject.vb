@@ -119,16 +119,16 @@ Namespace Base
         Protected Sub StripMetadata(ByRef Pdataset As DataSet)
             If Not mDeleteMetadataOnSave Then Return
 
-            Dim table1 As DataTable
+            Dim table As DataTable
             Dim list As New List(Of DataTable)
 
             ' The tables are collected first and removed afterwards, because removing from Tables
             ' while looping over it with For Each would break the enumeration.
-            For Each table1 In Pdataset.Tables
+            For Each table In Pdataset.Tables
                 ' The test is > 0, so a table is dropped only when "_Meta" appears after at least
                 ' one character. A table whose name starts with "_Meta" is kept.
-                If table1.TableName.IndexOf("_Meta") > 0 Then
-                    list.Add(table1)
+                If table.TableName.IndexOf("_Meta") > 0 Then
+                    list.Add(table)
                 End If
             Next
             For i As Integer = 0 To list.Count - 1

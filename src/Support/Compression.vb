@@ -104,7 +104,7 @@ Public Class Compression
         Dim l_intReadTotal As Integer = 0
         Dim l_arrBuff() As Byte = New Byte(BUFFER_SIZE - 1) {}
         Dim l_objAL As New ArrayList
-        Dim l_objDS_EXPORTATION As New DataSet
+        Dim l_objDataSet As New DataSet
         'create decompressing stream
         Dim l_stream As New IO.MemoryStream(parrBytes)
         ' True leaves l_stream open when the deflate stream is closed.
@@ -134,20 +134,20 @@ Public Class Compression
         l_streamCompacted.Flush()
         l_streamCompacted.Close()
         'Read the DataSet back from its XML form
-        Dim l_stream2 As New IO.MemoryStream(l_arrBytesDS)
+        Dim l_streamXml As New IO.MemoryStream(l_arrBytesDS)
 
         Dim l_settings As New XmlReaderSettings
         ' A DTD in the data makes ReadXml throw, and with no resolver no external resources are
         ' fetched.
         l_settings.DtdProcessing = DtdProcessing.Prohibit
         l_settings.XmlResolver = Nothing
-        l_stream2.Seek(0, IO.SeekOrigin.Begin)
-        l_objDS_EXPORTATION.RemotingFormat = SerializationFormat.Binary
+        l_streamXml.Seek(0, IO.SeekOrigin.Begin)
+        l_objDataSet.RemotingFormat = SerializationFormat.Binary
 
-        Using l_reader As XmlReader = XmlReader.Create(l_stream2, l_settings)
-            l_objDS_EXPORTATION.ReadXml(l_reader, XmlReadMode.ReadSchema)
+        Using l_reader As XmlReader = XmlReader.Create(l_streamXml, l_settings)
+            l_objDataSet.ReadXml(l_reader, XmlReadMode.ReadSchema)
         End Using
-        Return l_objDS_EXPORTATION
+        Return l_objDataSet
     End Function
 
 End Class

@@ -14,7 +14,7 @@ Public Class DocumentCompresssion
     Public Shared Function DecompressStream(ByVal data As Byte()) As Byte()
         ' AppPath is joined with no separator, so it must end with one. Both methods here use this
         ' same file name, so calls must not overlap.
-        Dim TempStream As String = AppPath + "tempstream_data.bin"
+        Dim TempFileName As String = AppPath + "tempstream_data.bin"
 
         Try
             ' Stays empty if the temporary file is not there after writing.
@@ -34,7 +34,7 @@ Public Class DocumentCompresssion
             End Try
 
             Using input As MemoryStream = New MemoryStream(data)
-                Using output As FileStream = File.Create(TempStream)
+                Using output As FileStream = File.Create(TempFileName)
 
                     ' ' ' Create a decompression stream pointing to the input stream.
                     Using gzip As New GZipStream(input, CompressionMode.Decompress)
@@ -51,9 +51,9 @@ Public Class DocumentCompresssion
 
             ' Runs only after the Using blocks have closed the file, so every byte is on disk
             ' before it is read.
-            If File.Exists(TempStream) = True Then
+            If File.Exists(TempFileName) = True Then
                 'read the bytes of file
-                ReceivedBytes = File.ReadAllBytes(TempStream)
+                ReceivedBytes = File.ReadAllBytes(TempFileName)
             End If
 
             System.GC.Collect()
@@ -61,15 +61,15 @@ Public Class DocumentCompresssion
 
             Try
                 'delete temp file
-                If File.Exists(TempStream) = True Then
-                    File.Delete(TempStream)
+                If File.Exists(TempFileName) = True Then
+                    File.Delete(TempFileName)
                 End If
             Catch ex As Exception
                 Try
                     ' Clears attributes such as read-only, which can make the first Delete fail,
                     ' and tries once more.
-                    File.SetAttributes(TempStream, FileAttributes.Normal)
-                    File.Delete(TempStream)
+                    File.SetAttributes(TempFileName, FileAttributes.Normal)
+                    File.Delete(TempFileName)
                 Catch ex2 As Exception
                     Debug.Write(ex2.Message)
                 End Try
@@ -85,13 +85,13 @@ Public Class DocumentCompresssion
             ' Covers the exception path; on success the file is already gone and Exists is False.
             Try
                 'delete temp file
-                If File.Exists(TempStream) = True Then
-                    File.Delete(TempStream)
+                If File.Exists(TempFileName) = True Then
+                    File.Delete(TempFileName)
                 End If
             Catch ex As Exception
                 Try
-                    File.SetAttributes(TempStream, FileAttributes.Normal)
-                    File.Delete(TempStream)
+                    File.SetAttributes(TempFileName, FileAttributes.Normal)
+                    File.Delete(TempFileName)
                 Catch ex2 As Exception
                     Debug.Write(ex2.Message)
                 End Try
@@ -125,7 +125,7 @@ Public Class DocumentCompresssion
     ''' Gzips the file at fileName through the same temporary file and returns the compressed bytes.
     ''' </summary>
     Public Shared Function CompressStream(ByVal fileName As String) As Byte()
-        Dim TempStream As String = AppPath + "tempstream_data.bin"
+        Dim TempFileName As String = AppPath + "tempstream_data.bin"
 
         Try
             Dim ReceivedBytes As Byte() = New Byte(-1) {}
@@ -147,7 +147,7 @@ Public Class DocumentCompresssion
 
                 ' The gzip stream sits inside this block, so it is closed first and its trailer is
                 ' written before the file is closed.
-                Using output As FileStream = File.Create(TempStream)
+                Using output As FileStream = File.Create(TempFileName)
 
                     ' ' ' Create a compression stream pointing to the output stream.
                     Using gzip As New GZipStream(output, CompressionMode.Compress)
@@ -161,20 +161,20 @@ Public Class DocumentCompresssion
             System.GC.Collect()
 
             ' The file is complete only here, after all three streams are closed.
-            If File.Exists(TempStream) = True Then
+            If File.Exists(TempFileName) = True Then
                 'read the bytes of file
-                ReceivedBytes = File.ReadAllBytes(TempStream)
+                ReceivedBytes = File.ReadAllBytes(TempFileName)
 
             End If
             Try
                 'delete temp file
-                If File.Exists(TempStream) = True Then
-                    File.Delete(TempStream)
+                If File.Exists(TempFileName) = True Then
+                    File.Delete(TempFileName)
                 End If
             Catch ex As Exception
                 Try
-                    File.SetAttributes(TempStream, FileAttributes.Normal)
-                    File.Delete(TempStream)
+                    File.SetAttributes(TempFileName, FileAttributes.Normal)
+                    File.Delete(TempFileName)
                 Catch ex2 As Exception
                     Debug.Write(ex2.Message)
                 End Try
@@ -186,13 +186,13 @@ Public Class DocumentCompresssion
         Finally
             Try
                 'delete temp file
-                If File.Exists(TempStream) = True Then
-                    File.Delete(TempStream)
+                If File.Exists(TempFileName) = True Then
+                    File.Delete(TempFileName)
                 End If
             Catch ex As Exception
                 Try
-                    File.SetAttributes(TempStream, FileAttributes.Normal)
-                    File.Delete(TempStream)
+                    File.SetAttributes(TempFileName, FileAttributes.Normal)
+                    File.Delete(TempFileName)
                 Catch ex2 As Exception
                     Debug.Write(ex2.Message)
                 End Try

@@ -137,7 +137,7 @@ Public Class SystemTools
         Dim objDatabase As Database
         Dim objDV As System.Data.DataView
         Dim objDT As DataTable
-        Dim objDT2 As DataTable
+        Dim objNamesTable As DataTable
         Dim ds As DataSet
         Dim objSourceRow As DataRow
         Dim objNameRow As DataRow
@@ -154,24 +154,24 @@ Public Class SystemTools
         objDT = objDV.ToTable()
 
         'Customise the DataTable for just names
-        objDT2 = New DataTable
+        objNamesTable = New DataTable
         ' The column has no declared type, so it defaults to String. Callers get one string
         ' column, whatever else the source table held.
-        objDT2.Columns.Add("name")
+        objNamesTable.Columns.Add("name")
 
         For Each objSourceRow In objDT.Rows
 
             'Create new row
-            objNameRow = objDT2.NewRow()
+            objNameRow = objNamesTable.NewRow()
             objNameRow("name") = objSourceRow("name")
 
             'Add it to the new table
-            objDT2.Rows.Add(objNameRow)
+            objNamesTable.Rows.Add(objNameRow)
 
         Next
 
         'Return the new table
-        Return objDT2
+        Return objNamesTable
 
     End Function
 
