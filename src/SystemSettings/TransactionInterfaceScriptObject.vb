@@ -69,8 +69,8 @@ Public Class TransactionInterfaceScriptObject
     ''' </summary>
     ''' <param name="pUserName">Name of user executing the script</param>
     ''' <param name="pConnectString">Database connection details</param>
-    ''' <param name="pTransactionInterfaceID">Integer represtnting the record in the TransactionInterface table that the script is going to execute</param>
-    ''' <param name="pTransactionInterfaceTypeID">Integer represtnting the TransactionInterfaceType record</param>
+    ''' <param name="pTransactionInterfaceID">Integer representing the record in the TransactionInterface table that the script is going to execute</param>
+    ''' <param name="pTransactionInterfaceTypeID">Integer representing the TransactionInterfaceType record</param>
     Public Sub New(ByVal pUserName As String, _
                     ByVal pConnectString As String, _
                     ByVal pTransactionInterfaceID As Integer, _
@@ -106,8 +106,8 @@ Public Class TransactionInterfaceScriptObject
     ''' </summary>
     ''' <param name="pUserName">Name of user executing the script</param>
     ''' <param name="pConnectString">Database connection details</param>
-    ''' <param name="pTransactionInterfaceID">Integer represtnting the record in the TransactionInterface table that the script is going to execute</param>
-    ''' <param name="pTransactionInterfaceTypeID">Integer represtnting the TransactionInterfaceType record</param>
+    ''' <param name="pTransactionInterfaceID">Integer representing the record in the TransactionInterface table that the script is going to execute</param>
+    ''' <param name="pTransactionInterfaceTypeID">Integer representing the TransactionInterfaceType record</param>
     Public Sub New(ByVal pUserName As String, _
                     ByVal pConnectString As String, _
                     ByVal pTransactionInterfaceID As Integer, _
@@ -138,8 +138,8 @@ Public Class TransactionInterfaceScriptObject
     ''' </summary>
     ''' <param name="pUserName">Name of user executing the script</param>
     ''' <param name="pConnectString">Database connection details</param>
-    ''' <param name="pTransactionInterfaceID">Integer represtnting the record in the TransactionInterface table that the script is going to execute</param>
-    ''' <param name="pTransactionInterfaceTypeID">Integer represtnting the TransactionInterfaceType record</param>
+    ''' <param name="pTransactionInterfaceID">Integer representing the record in the TransactionInterface table that the script is going to execute</param>
+    ''' <param name="pTransactionInterfaceTypeID">Integer representing the TransactionInterfaceType record</param>
     Public Sub New(ByVal pUserName As String, _
                     ByVal pConnectString As String, _
                     ByVal pTransactionInterfaceID As Integer, _
