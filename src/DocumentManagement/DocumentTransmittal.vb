@@ -127,36 +127,36 @@ Public Class DocumentTransmittal
 
 
     ''' <summary>
-    ''' Adds a document package and its members to the transmital
+    ''' Adds a document package and its members to the transmittal
     ''' </summary>
     ''' <param name="pintTransmittalID">Document Transmittal ID</param>
-    ''' <param name="intDocumentPakckageID">Document Pakckage ID</param>
-    Public Sub AddDocumentTransmittalPackageRecipient(ByVal pintTransmittalID As Integer, ByVal intDocumentPakckageID As Integer)
+    ''' <param name="intDocumentPackageID">Document Package ID</param>
+    Public Sub AddDocumentTransmittalPackageRecipient(ByVal pintTransmittalID As Integer, ByVal intDocumentPackageID As Integer)
         Dim objDatabase As VelveTra.Support.Database
         Dim objDataSet As DataSet
         objDatabase = New VelveTra.Support.Database("p_obj_document_transmittal_addpackage_recipient", ConnectString, True)
         objDatabase.Add("@username", UserName)
         ' @id is the package ID and the transmittal goes in @transmittalID. This is the reverse of
         ' the document and recipient methods above.
-        objDatabase.Add("@id", intDocumentPakckageID)
+        objDatabase.Add("@id", intDocumentPackageID)
         objDatabase.Add("@transmittalID", pintTransmittalID)
         objDataSet = objDatabase.Execute(Support.Database.ResultType.Scalar, False, True)
     End Sub
 
 
     ''' <summary>
-    ''' Adds a document package to the transmital
+    ''' Adds a document package to the transmittal
     ''' </summary>
     ''' <param name="pintTransmittalID">Document Transmittal ID</param>
-    ''' <param name="intDocumentPakckageID">Document Pakckage ID</param>
-    Public Sub AddDocumentTransmittalPackage(ByVal pintTransmittalID As Integer, ByVal intDocumentPakckageID As Integer)
+    ''' <param name="intDocumentPackageID">Document Package ID</param>
+    Public Sub AddDocumentTransmittalPackage(ByVal pintTransmittalID As Integer, ByVal intDocumentPackageID As Integer)
         Dim objDatabase As VelveTra.Support.Database
         Dim objDataSet As DataSet
         objDatabase = New VelveTra.Support.Database("p_obj_document_transmittal_addpackage", ConnectString, True)
         objDatabase.Add("@username", UserName)
         ' Same layout as the package-recipient call: @id is the package and @transmittalID is the
         ' receiving transmittal.
-        objDatabase.Add("@id", intDocumentPakckageID)
+        objDatabase.Add("@id", intDocumentPackageID)
         objDatabase.Add("@transmittalID", pintTransmittalID)
         objDataSet = objDatabase.Execute(Support.Database.ResultType.Scalar, False, True)
     End Sub
@@ -166,7 +166,7 @@ Public Class DocumentTransmittal
     ''' Adds a transmittal copy to the main transmittal.
     ''' </summary>
     ''' <param name="pintTransmittalID">Document Transmittal ID</param>
-    ''' <param name="intDocumentTransmittalID">Document Tramsmittal ID to add</param>
+    ''' <param name="intDocumentTransmittalID">Document Transmittal ID to add</param>
     Public Sub AddDocumentTransmittalCopy(ByVal pintTransmittalID As Integer, ByVal intDocumentTransmittalID As Integer)
         Dim objDatabase As VelveTra.Support.Database
         Dim objDataSet As DataSet
@@ -180,18 +180,18 @@ Public Class DocumentTransmittal
     End Sub
 
     ''' <summary>
-    ''' Adds a copy recipient to the transmital
+    ''' Adds a copy recipient to the transmittal
     ''' </summary>
     ''' <param name="pintTransmittalID">Document Transmittal ID</param>
-    ''' <param name="intDocumentPakckageID">Document Pakckage ID</param>
-    Public Sub AddDocumentTransmittalCopyRecipient(ByVal pintTransmittalID As Integer, ByVal intDocumentPakckageID As Integer)
+    ''' <param name="intDocumentTransmittalID">Document Transmittal ID to add</param>
+    Public Sub AddDocumentTransmittalCopyRecipient(ByVal pintTransmittalID As Integer, ByVal intDocumentTransmittalID As Integer)
         Dim objDatabase As VelveTra.Support.Database
         Dim objDataSet As DataSet
         objDatabase = New VelveTra.Support.Database("p_obj_document_transmittal_addtransmittal_recipient", ConnectString, True)
         objDatabase.Add("@username", UserName)
         ' The second argument is sent as @id and the receiving transmittal as @transmittalID, as
         ' in AddDocumentTransmittalCopy.
-        objDatabase.Add("@id", intDocumentPakckageID)
+        objDatabase.Add("@id", intDocumentTransmittalID)
         objDatabase.Add("@transmittalID", pintTransmittalID)
         objDataSet = objDatabase.Execute(Support.Database.ResultType.Scalar, False, True)
     End Sub
