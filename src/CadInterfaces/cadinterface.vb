@@ -45,7 +45,7 @@ Namespace CadInterfaces
                 Exit Function
             End If
 
-            'Need to seperate out custom fields table into a standalone dataset
+            'Need to separate out custom fields table into a standalone dataset
             lobjDataSet.Tables.Add(tobjDataSet.Tables("CustomFields").Copy)
             ' The table must be removed before GetXml below so that @XML holds only the interface
             ' tables. The caller's dataset loses CustomFields, and a second call with the same
@@ -79,7 +79,7 @@ Namespace CadInterfaces
 
             lobjCustomFieldsDataSet = New DataSet
 
-            'Need to seperate out custom fields table into a standalone dataset
+            'Need to separate out custom fields table into a standalone dataset
             lobjCustomFieldsDataSet.Tables.Add(CType(tobjDataSet.Tables("CustomFields"), DataTable).Copy)
 
             ' Copy first, then remove: the copy in the standalone dataset is the only one left for

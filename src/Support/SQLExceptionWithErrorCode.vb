@@ -24,7 +24,7 @@ Public Class SQLExceptionWithErrorCode
 
         ' Extract the error code from an error message if there is one
         If SqlException.Message.EndsWith("]") AndAlso SqlException.Message.Contains(" ~[") Then
-            ' Get the last " ~[" occurance in the error message
+            ' Get the last " ~[" occurrence in the error message
             ' and write out everything between that and the closing ]
             Me.m_SQLErrorCode = CInt(SqlException.Message.Substring(SqlException.Message.LastIndexOf(" ~[") + 3, _
               SqlException.Message.Length - (SqlException.Message.LastIndexOf(" ~[") + 3) - 1))

@@ -25,14 +25,14 @@ Public Class SystemNotifcationSettings
     End Enum
 
     ''' <summary>
-    ''' Only the flags chosen by EvenType are sent, each as True. Unchosen flags are not passed at
+    ''' Only the flags chosen by EventType are sent, each as True. Unchosen flags are not passed at
     ''' all. All selects all three.
     ''' </summary>
-    Public Sub EnableNotification(ByRef SystemObjectID As Integer, EvenType As NotficationEventType)
+    Public Sub EnableNotification(ByRef SystemObjectID As Integer, EventType As NotficationEventType)
         Dim Insert As Boolean = False
         Dim Update As Boolean = False
         Dim Delete As Boolean = False
-        Select Case EvenType
+        Select Case EventType
             Case NotficationEventType.Delete
                 Delete = True
             Case NotficationEventType.Update
@@ -60,11 +60,11 @@ Public Class SystemNotifcationSettings
     ''' Mirrors EnableNotification but sends False for the chosen flags. Unchosen flags are not
     ''' passed.
     ''' </summary>
-    Public Sub DisableNotification(ByRef SystemObjectID As Integer, EvenType As NotficationEventType)
+    Public Sub DisableNotification(ByRef SystemObjectID As Integer, EventType As NotficationEventType)
         Dim Insert As Boolean = False
         Dim Update As Boolean = False
         Dim Delete As Boolean = False
-        Select Case EvenType
+        Select Case EventType
             Case NotficationEventType.Delete
                 Delete = True
             Case NotficationEventType.Update

@@ -489,7 +489,7 @@ Public Class QuickBooksInterface
                         If m_dtDataToExport.Rows.Count = intRowCount Then
                             odbFQSaveToCache = New Odbc.OdbcParameter("@FQSaveToCache", 0)
                         Else
-                            odbFQSaveToCache = New Odbc.OdbcParameter("@FQSaveToCache", 1) 'QB to Manually Save the transacation when clicked on the save button
+                            odbFQSaveToCache = New Odbc.OdbcParameter("@FQSaveToCache", 1) 'QB to Manually Save the transaction when clicked on the save button
                         End If
 
                         With odbSalesInsert
