@@ -113,14 +113,21 @@ Public Class DatabaseTests
                     If read < 0 Then Return
                     head &= ChrW(read)
                 Loop
-                If head.Contains("Expect: 100-continue") Then caller.Write(latin1.GetBytes("HTTP/1.1 100 Continue" & vbCrLf & vbCrLf), 0, 25)
+                If head.Contains("Expect: 100-continue") Then
+                    Dim goOn As Byte() = latin1.GetBytes("HTTP/1.1 100 Continue" & vbCrLf & vbCrLf)
+                    caller.Write(goOn, 0, goOn.Length)
+                End If
                 Dim length As Text.RegularExpressions.Match = Text.RegularExpressions.Regex.Match(head, "Content-Length: (\d+)")
                 Dim body(If(length.Success, CInt(length.Groups(1).Value), 0) - 1) As Byte
                 Dim done As Integer = 0
                 Do While done < body.Length
-                    done += caller.Read(body, done, body.Length - done)
+                    Dim read As Integer = caller.Read(body, done, body.Length - done)
+                    If read = 0 Then Return
+                    done += read
                 Loop
-                head = head.Replace("http://0.0.0.0:1/", "http://127.0.0.1:1/").Replace("Proxy-Connection: keep-alive", "Connection: close").Replace("Expect: 100-continue" & vbCrLf, "")
+                ' Only the first request carries Proxy-Connection, so every request asks the stand-in to close, which ends the answer.
+                head = head.Replace("http://0.0.0.0:1/", "http://127.0.0.1:1/").Replace("Proxy-Connection: keep-alive" & vbCrLf, "").Replace("Expect: 100-continue" & vbCrLf, "")
+                head = head.Insert(head.Length - 2, "Connection: close" & vbCrLf)
                 Using server As New TcpClient("127.0.0.1", StandIn.Port), answer As New IO.MemoryStream()
                     server.GetStream().Write(latin1.GetBytes(head), 0, head.Length)
                     server.GetStream().Write(body, 0, body.Length)
